@@ -1,0 +1,91 @@
+using Microsoft.AspNetCore.Mvc;
+using Microsoft.AspNetCore.Mvc.RazorPages;
+using SistemaRomaneio.Data;
+using SistemaRomaneio.Models;
+
+namespace SistemaRomaneio.Pages.FluxoCaixa;
+
+public class IndexModel : PageModel
+{
+    private readonly RomaneioDatabase database;
+    private static readonly string[] AbasPermitidas = new[]
+    {
+        "Recebimentos",
+        "Pagamentos",
+        "Creditos",
+        "Acertos",
+        "Todos"
+    };
+
+    public IndexModel(RomaneioDatabase database)
+    {
+        this.database = database;
+        Input = new FluxoCaixaLancamento();
+        Aba = "Recebimentos";
+        Dashboard = new List<FluxoCaixaDashboardItem>();
+        Lancamentos = new List<FluxoCaixaLancamento>();
+    }
+
+    [BindProperty]
+    public FluxoCaixaLancamento Input { get; set; }
+
+    public string Aba { get; set; }
+    public List<FluxoCaixaDashboardItem> Dashboard { get; set; }
+    public List<FluxoCaixaLancamento> Lancamentos { get; set; }
+
+    public async Task OnGetAsync(string? aba = null)
+    {
+        Aba = NormalizeAba(aba);
+        await LoadAsync();
+    }
+
+    public async Task<IActionResult> OnPostAsync(string? aba = null)
+    {
+        Aba = NormalizeAba(aba);
+
+        // Credit entries are always filed under this category, whatever category was posted.
+        if (Input.Tipo == "Credito")
+        {
+            Input.Categoria = "Credito produtor";
+        }
+
+        if (!ModelState.IsValid)
+        {
+            // Dashboard and entries are not posted back, so they must be reloaded before
+            // redisplaying the form.
+            await LoadAsync();
+            return Page();
+        }
+
+        await database.AddFluxoCaixaLancamentoAsync(Input);
+
+        // Any type not named here, null included, sends the user to Recebimentos.
+        var destino = Input.Tipo switch
+        {
+            "Pagamento" or "Saida" => "Pagamentos",
+            "Credito" => "Creditos",
+            _ => "Recebimentos"
+        };
+
+        return RedirectToPage(new { aba = destino });
+    }
+
+    private async Task LoadAsync()
+    {
+        Dashboard = await database.GetFluxoCaixaDashboardAsync();
+        Lancamentos = await database.GetFluxoCaixaLancamentosAsync(Aba);
+    }
+
+    private static string NormalizeAba(string? aba)
+    {
+        if (string.IsNullOrWhiteSpace(aba))
+        {
+            return "Recebimentos";
+        }
+
+        // Matching ignores case but returns the listed spelling, so "creditos" becomes "Creditos";
+        // any unlisted value falls back to Recebimentos.
+        return AbasPermitidas.FirstOrDefault(item => item.Equals(aba, StringComparison.OrdinalIgnoreCase))
+            ?? "Recebimentos";
+    }
+}

@@ -1,0 +1,33 @@
+Imports System.Security.Cryptography
+
+Public NotInheritable Class PasswordSecurity
+    Private Const SaltSize As Integer = 16
+    Private Const HashSize As Integer = 32
+    Private Const Iterations As Integer = 100000
+
+    Private Sub New()
+    End Sub
+
+    Public Shared Function Hash(password As String) As String
+        Dim salt(SaltSize - 1) As Byte
+        RandomNumberGenerator.Fill(salt)
+        Dim digest = Rfc2898DeriveBytes.Pbkdf2(password, salt, Iterations, HashAlgorithmName.SHA256, HashSize)
+        ' Stored as "PBKDF2$iterations$salt$hash". Verify reads the iteration count from the
+        ' string, so changing Iterations leaves existing hashes verifiable.
+        Return $"PBKDF2${Iterations}${Convert.ToBase64String(salt)}${Convert.ToBase64String(digest)}"
+    End Function
+
+    Public Shared Function Verify(password As String, storedHash As String) As Boolean
+        Dim parts = (If(storedHash, "")).Split("$"c)
+        If parts.Length <> 4 OrElse parts(0) <> "PBKDF2" Then Return False
+        Dim iterationCount As Integer
+        If Not Integer.TryParse(parts(1), iterationCount) Then Return False
+        ' Text that is not valid Base64 throws FormatException here instead of returning False.
+        Dim salt = Convert.FromBase64String(parts(2))
+        Dim expected = Convert.FromBase64String(parts(3))
+        ' Derives as many bytes as the stored hash holds, so a different HashSize still compares.
+        Dim actual = Rfc2898DeriveBytes.Pbkdf2(password, salt, iterationCount, HashAlgorithmName.SHA256, expected.Length)
+        ' FixedTimeEquals does not stop at the first differing byte.
+        Return CryptographicOperations.FixedTimeEquals(actual, expected)
+    End Function
+End Class
