@@ -738,7 +738,6 @@ public class RomaneioDatabase
             UNION ALL
             SELECT 'Credito produtor',
                    COALESCE((SELECT SUM(Credito) FROM Produtores), 0)
-            FROM FluxoCaixa
             UNION ALL
             SELECT 'Acertos pendentes',
                    COALESCE(SUM(CASE WHEN Status = 'Acerto' THEN ValorLiquido ELSE 0 END), 0)
@@ -939,6 +938,7 @@ public class RomaneioDatabase
         }
 
         var totalFundoRural = await SaveFundoRuralParticularAsync(connection, tx, romaneioId, particular, itensValidos);
+        particular.TotalFundoRural = totalFundoRural;
         await GerarFluxoCaixaParticularOnlineAsync(connection, tx, romaneioId, numero, particular, totalFundoRural);
 
         await transaction.CommitAsync();

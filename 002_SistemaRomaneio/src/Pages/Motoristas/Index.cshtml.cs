@@ -29,7 +29,7 @@ public class IndexModel : PageModel
 
     public async Task OnGetAsync()
     {
-        Motoristas = await _database.GetMotoristasAsync(incluirInativos: false);
+        Motoristas = await _database.GetMotoristasAsync(onlyActive: true);
     }
 
     public async Task<IActionResult> OnPostCreateAsync()
@@ -37,7 +37,7 @@ public class IndexModel : PageModel
         if (!ModelState.IsValid)
         {
             // Page() re-renders the list, so every path that skips the redirect must reload it.
-            Motoristas = await _database.GetMotoristasAsync(incluirInativos: false);
+            Motoristas = await _database.GetMotoristasAsync(onlyActive: true);
             return Page();
         }
 
@@ -45,7 +45,7 @@ public class IndexModel : PageModel
         if (!sucesso)
         {
             ModelState.AddModelError("Input.Nome", detalhe);
-            Motoristas = await _database.GetMotoristasAsync(incluirInativos: false);
+            Motoristas = await _database.GetMotoristasAsync(onlyActive: true);
             return Page();
         }
 

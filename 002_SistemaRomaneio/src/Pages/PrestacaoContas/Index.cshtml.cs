@@ -90,7 +90,7 @@ public class IndexModel : PageModel
     {
         Resumos = await _database.GetPrestacaoContaResumoAsync();
         Retiradas = await _database.GetRetiradasPrestacaoAsync();
-        Produtores = await _database.GetProdutoresAsync(apenasAtivos: true);
+        Produtores = await _database.GetProdutoresAsync(onlyActive: true);
         Vendedores = await _database.GetVendedoresAsync();
     }
 }

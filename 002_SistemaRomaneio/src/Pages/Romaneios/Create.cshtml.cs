@@ -57,8 +57,8 @@ namespace SistemaRomaneio.Pages.Romaneios
 
         private async Task LoadCadastrosAsync()
         {
-            Produtores = await _database.GetProdutoresAsync(includeInactive: true);
-            Clientes = await _database.GetClientesAsync(includeInactive: true);
+            Produtores = await _database.GetProdutoresAsync(onlyActive: false);
+            Clientes = await _database.GetClientesAsync(onlyActive: false);
             Vendedores = await _database.GetVendedoresAsync();
         }
     }

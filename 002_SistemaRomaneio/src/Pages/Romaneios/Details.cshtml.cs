@@ -50,7 +50,7 @@ namespace SistemaRomaneio.Pages.Romaneios
                 return NotFound();
 
             Romaneio = romaneio;
-            Produtores = await _database.GetProdutoresAsync(includeInactive: true);
+            Produtores = await _database.GetProdutoresAsync(onlyActive: false);
             // Prefills the new item with this manifest and its producer, and preselects the
             // current status.
             NovoItem.RomaneioId = id;
@@ -69,7 +69,7 @@ namespace SistemaRomaneio.Pages.Romaneios
                 // an empty manifest instead of NotFound.
                 var romaneio = await _database.GetRomaneioAsync(id);
                 Romaneio = romaneio ?? new Romaneio();
-                Produtores = await _database.GetProdutoresAsync(includeInactive: true);
+                Produtores = await _database.GetProdutoresAsync(onlyActive: false);
                 NovoItem.RomaneioId = id;
                 NovoItem.Produtor = Romaneio.Produtor;
 
@@ -83,7 +83,7 @@ namespace SistemaRomaneio.Pages.Romaneios
 
         public async Task<IActionResult> OnPostAddItemAsync(int id)
         {
-            Produtores = await _database.GetProdutoresAsync(includeInactive: true);
+            Produtores = await _database.GetProdutoresAsync(onlyActive: false);
             // The route id overrides any posted RomaneioId.
             NovoItem.RomaneioId = id;
 
