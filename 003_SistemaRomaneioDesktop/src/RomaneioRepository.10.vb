@@ -200,6 +200,55 @@ Partial Public Class RomaneioRepository
         Return table
     End Function
 
+    ''' <summary>
+    ''' Escapes text for use inside a quoted SQL literal: the caller writes the quotes, and each
+    ''' single quote in the value is doubled. Nothing becomes empty text.
+    ''' </summary>
+    Private Shared Function SqlText(value As String) As String
+        Return (If(value, "")).Replace("'", "''")
+    End Function
+
+    ''' <summary>
+    ''' A condition on a date column (or expression) for QueryTable, placed after WHERE or AND.
+    ''' Dates are written as yyyy-MM-dd text, the form they are stored in, so the comparison is
+    ''' textual. Either end may be missing; with neither the condition is always true. The column
+    ''' text is repeated as given, which BuildReport relies on to rebind "r.Data".
+    ''' </summary>
+    Private Shared Function BuildDateFilter(column As String, dataInicial As Date?, dataFinal As Date?) As String
+        Dim condicoes As New List(Of String)()
+        If dataInicial.HasValue Then
+            condicoes.Add($"{column} >= '{dataInicial.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)}'")
+        End If
+        If dataFinal.HasValue Then
+            ' Anything before the next day counts, so a stored time of day on the last date is
+            ' still inside the period.
+            condicoes.Add($"{column} < '{dataFinal.Value.Date.AddDays(1).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)}'")
+        End If
+        If condicoes.Count = 0 Then
+            Return "1 = 1"
+        End If
+        Return "(" & String.Join(" AND ", condicoes) & ")"
+    End Function
+
+    ''' <summary>
+    ''' Producer and safra filter for the conta corrente queries (FluxoCaixa f joined to Romaneios
+    ''' r). Blank values are left out; the result is "" or starts with AND. Names match ignoring
+    ''' case, as in the period reports.
+    ''' </summary>
+    Private Shared Function BuildContaProdutorFilter(produtor As String, safra As String) As String
+        Dim condicoes As New List(Of String)()
+        If Not String.IsNullOrWhiteSpace(produtor) Then
+            condicoes.Add($"LOWER(f.Pessoa) = LOWER('{SqlText(produtor.Trim())}')")
+        End If
+        If Not String.IsNullOrWhiteSpace(safra) Then
+            condicoes.Add($"LOWER(r.Safra) = LOWER('{SqlText(safra.Trim())}')")
+        End If
+        If condicoes.Count = 0 Then
+            Return ""
+        End If
+        Return "AND " & String.Join(" AND ", condicoes)
+    End Function
+
 #Region "Dados locais / seed"
 
     Private Function BuildSyncTables() As Dictionary(Of String, Object)

@@ -268,6 +268,83 @@ Partial Public Class RomaneioRepository
         Return sb.ToString()
     End Function
 
+    ''' <summary>
+    ''' The Case labels of BuildReport. NormalizeReportType maps a requested name onto one of them.
+    ''' </summary>
+    Private Shared ReadOnly TiposRelatorio As String() = {
+        "Entradas", "Saidas", "Prestacao", "Conta corrente produtor", "Fluxo caixa", "Fluxo recebimentos",
+        "Fluxo pagamentos", "Fluxo acertos", "Fluxo diario", "Fluxo alertas", "Fluxo total a receber do mes",
+        "Fluxo recebimentos por cliente", "Fluxo inadimplencia", "Fluxo caixa projetado", "Fluxo receita por produtor",
+        "Fluxo receita por lavoura", "Fluxo receita por variedade", "Particulares", "Por produtor", "Por cliente",
+        "Por romaneio", "Media por saco"
+    }
+
+    ''' <summary>
+    ''' Matches the name ignoring case, accents and repeated spaces, so "Média  por saco" gives
+    ''' "Media por saco". Any other name comes back trimmed, and a blank one as "Romaneios"; both
+    ''' fall to the Case Else listing.
+    ''' </summary>
+    Private Shared Function NormalizeReportType(tipo As String) As String
+        Dim texto = (If(tipo, "")).Trim()
+        Dim semAcentos As New System.Text.StringBuilder()
+        For Each ch In texto.Normalize(System.Text.NormalizationForm.FormD)
+            If Globalization.CharUnicodeInfo.GetUnicodeCategory(ch) <> Globalization.UnicodeCategory.NonSpacingMark Then
+                semAcentos.Append(ch)
+            End If
+        Next
+        Dim chave = String.Join(" ", semAcentos.ToString().Split({" "c}, StringSplitOptions.RemoveEmptyEntries))
+        Dim encontrado = TiposRelatorio.FirstOrDefault(Function(t) String.Equals(t, chave, StringComparison.OrdinalIgnoreCase))
+        If encontrado IsNot Nothing Then Return encontrado
+        Return If(texto = "", "Romaneios", texto)
+    End Function
+
+    ''' <summary>
+    ''' The period line of a report header, with dates as dd/MM/yyyy. A missing end is described
+    ''' rather than left blank.
+    ''' </summary>
+    Private Shared Function BuildPeriodoText(dataInicial As Date?, dataFinal As Date?) As String
+        Dim culture = Globalization.CultureInfo.GetCultureInfo("pt-BR")
+        If dataInicial.HasValue AndAlso dataFinal.HasValue Then
+            Return $"Periodo: {dataInicial.Value.ToString("dd/MM/yyyy", culture)} a {dataFinal.Value.ToString("dd/MM/yyyy", culture)}"
+        End If
+        If dataInicial.HasValue Then
+            Return $"Periodo: a partir de {dataInicial.Value.ToString("dd/MM/yyyy", culture)}"
+        End If
+        If dataFinal.HasValue Then
+            Return $"Periodo: ate {dataFinal.Value.ToString("dd/MM/yyyy", culture)}"
+        End If
+        Return "Periodo: todos os registros"
+    End Function
+
+    ''' <summary>
+    ''' Writes the sender block that opens every report. A named active sender is used when found;
+    ''' otherwise GetEmpresa falls back to the first active sender, the Empresa row or the default
+    ''' name. Blank fields are left out.
+    ''' </summary>
+    Private Sub AppendEmpresaHeader(sb As System.Text.StringBuilder, remetenteNome As String)
+        Dim empresa As EmpresaInfo = Nothing
+        If Not String.IsNullOrWhiteSpace(remetenteNome) Then
+            empresa = GetRemetente(remetenteNome)
+        End If
+        If empresa Is Nothing OrElse String.IsNullOrWhiteSpace(empresa.Nome) Then
+            empresa = GetEmpresa()
+        End If
+
+        sb.AppendLine(empresa.Nome)
+        If Not String.IsNullOrWhiteSpace(empresa.Documento) Then
+            sb.AppendLine($"CPF/CNPJ: {empresa.Documento}")
+        End If
+        Dim cep = If(String.IsNullOrWhiteSpace(empresa.Cep), "", $"CEP {empresa.Cep}")
+        Dim endereco = String.Join(" - ", {empresa.Endereco, empresa.Bairro, empresa.Cidade, cep}.Where(Function(parte) Not String.IsNullOrWhiteSpace(parte)))
+        If endereco <> "" Then
+            sb.AppendLine(endereco)
+        End If
+        If Not String.IsNullOrWhiteSpace(empresa.Telefone) Then
+            sb.AppendLine($"Telefone: {empresa.Telefone}")
+        End If
+        sb.AppendLine()
+    End Sub
+
     '///// /////////////////////////////////////////////////////////////////////////////
     '///// PARTICULAR - RELATORIO ESPECIAL COM FUNDO RURAL E POSTA ////////////////////
     '///// /////////////////////////////////////////////////////////////////////////////
@@ -282,6 +359,56 @@ Partial Public Class RomaneioRepository
         ' Reads the romaneio and its items, then formats them. A romaneio that does not exist
         ' still yields a report built from an empty ParticularInfo.
         Return BuildParticularReport(info, remetenteNome)
+    End Function
+
+    ''' <summary>
+    ''' The printable particular, built only from info, so unsaved edits show as typed: sender
+    ''' header, shipment data, one row per item and the ParticularInfo totals.
+    ''' </summary>
+    Public Function BuildParticularReport(info As ParticularInfo, remetenteNome As String) As String
+        If info Is Nothing Then info = New ParticularInfo()
+        Dim culture = Globalization.CultureInfo.GetCultureInfo("pt-BR")
+        Dim sb As New System.Text.StringBuilder()
+        AppendEmpresaHeader(sb, remetenteNome)
+        sb.AppendLine($"PARTICULAR {info.Numero}")
+        sb.AppendLine($"Data: {info.Data.ToString("dd/MM/yyyy", culture)}")
+        sb.AppendLine(New String("-"c, 80))
+        sb.AppendLine($"Cliente: {info.Cliente}  Cidade/UF: {JoinCidadeUf(info.ClienteCidade, info.ClienteUf)}")
+        sb.AppendLine($"Vendedor: {info.Vendedor}")
+        sb.AppendLine($"Motorista: {info.Motorista}  CPF: {info.MotoristaCpf}  Cidade/UF: {JoinCidadeUf(info.MotoristaCidade, info.MotoristaUf)}")
+        sb.AppendLine($"Placa: {info.Placa}  Transportadora: {info.Transportadora}  Pedido/Nota: {info.PedidoNota}")
+        sb.AppendLine(New String("-"c, 80))
+
+        sb.AppendLine("ITENS")
+        ' Typed columns hand the numbers to AppendTable as Decimal, so no text round trip can
+        ' misread them.
+        Dim itens As New DataTable()
+        itens.Columns.Add("Produtor", GetType(String))
+        itens.Columns.Add("Quantidade", GetType(Decimal))
+        itens.Columns.Add("Descricao", GetType(String))
+        itens.Columns.Add("Sacaria", GetType(String))
+        itens.Columns.Add("ValorUnitario", GetType(Decimal))
+        itens.Columns.Add("ValorTotal", GetType(Decimal))
+        For Each item In info.Itens
+            itens.Rows.Add(item.Produtor, item.Quantidade, item.Descricao, item.TipoSacaria, item.PrecoUnitario, item.Total)
+        Next
+        If itens.Rows.Count = 0 Then
+            sb.AppendLine("Nenhum item no particular.")
+        Else
+            AppendTable(sb, itens)
+        End If
+        sb.AppendLine(New String("-"c, 80))
+
+        sb.AppendLine("TOTAIS")
+        sb.AppendLine($"Total de sacos: {info.TotalSacos.ToString("N2", culture)}")
+        sb.AppendLine($"Total mercadorias: {info.TotalItens.ToString("C2", culture)}")
+        sb.AppendLine($"Valor nota fiscal: {info.ValorNotaFiscal.ToString("C2", culture)}  ({info.FundoRuralFlag})")
+        sb.AppendLine($"Fundo rural: {info.TotalFundoRural.ToString("C2", culture)}")
+        sb.AppendLine($"Total mercadorias liquido: {info.TotalMercadoriasLiquido.ToString("C2", culture)}")
+        sb.AppendLine($"Frete por saco: {info.ValorFrete.ToString("C2", culture)}  Total frete: {info.TotalFrete.ToString("C2", culture)}  ({info.BatataPostaFlag})")
+        sb.AppendLine($"TOTAL GERAL: {info.TotalGeral.ToString("C2", culture)}")
+
+        Return sb.ToString()
     End Function
 
     ''' <summary>

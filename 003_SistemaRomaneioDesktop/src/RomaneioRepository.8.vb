@@ -136,6 +136,21 @@ Partial Public Class RomaneioRepository
         Return $"{cidadeTexto} - {ufTexto}"
     End Function
 
+    ''' <summary>
+    ''' Inverse of JoinCidadeUf. The UF is the two letters after the last "-"; a lone two-letter
+    ''' text is a UF alone. Examples: "Campinas - SP" gives ("Campinas", "SP"), "SP" gives ("",
+    ''' "SP"), and "Embu-Guacu" has no UF, so it is all city.
+    ''' </summary>
+    Private Shared Function SplitCidadeUf(cidadeUf As String) As Tuple(Of String, String)
+        Dim texto = (If(cidadeUf, "")).Trim()
+        Dim separador = texto.LastIndexOf("-"c)
+        Dim uf = If(separador >= 0, texto.Substring(separador + 1).Trim(), texto)
+        If uf.Length = 2 AndAlso uf.All(Function(ch) Char.IsLetter(ch)) Then
+            Return Tuple.Create(If(separador >= 0, texto.Substring(0, separador).Trim(), ""), uf.ToUpperInvariant())
+        End If
+        Return Tuple.Create(texto, "")
+    End Function
+
     Private Shared Sub RecalcularFundoRuralParticular(connection As SqliteConnection, transaction As SqliteTransaction, info As ParticularInfo)
         Using command = connection.CreateCommand()
             command.Transaction = transaction

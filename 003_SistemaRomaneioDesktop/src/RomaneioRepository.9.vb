@@ -488,6 +488,40 @@ Partial Public Class RomaneioRepository
     End Sub
 
     ''' <summary>
+    ''' Bag washing results per producer and lot, from the columns RegistrarCalculoMediaSacasPorBag
+    ''' writes. The average is weighted like GetMediaSacasPorBagProdutoRecebido: 40 sacks from 10 bags
+    ''' and 30 from 20 give 70 / 30. Bags still on hand are estimated at each row's latest average.
+    ''' </summary>
+    Private Sub AppendMediaPorSacoReport(sb As System.Text.StringBuilder, dataInicial As Date?, dataFinal As Date?)
+        Dim dateFilter = BuildDateFilter("DataRecebimento", dataInicial, dataFinal)
+
+        AppendTable(sb, QueryTable($"
+            SELECT Produtor, Lote,
+                   COALESCE(SUM(BagsLavados), 0) AS BagsLavados,
+                   COALESCE(SUM(SacosProduzidos), 0) AS SacosProduzidos,
+                   COALESCE(SUM(SacosProduzidos) / NULLIF(SUM(BagsLavados), 0), 0) AS MediaSacasPorBag,
+                   COALESCE(SUM(Quantidade), 0) AS BagsRestantes,
+                   COALESCE(SUM(Quantidade * MediaSacasPorBag), 0) AS SacosEstimados
+            FROM ProdutoRecebido
+            WHERE BagsLavados > 0
+              AND {dateFilter}
+            GROUP BY Produtor, Lote
+            ORDER BY Produtor, Lote;"))
+
+        sb.AppendLine()
+        sb.AppendLine("Total media por saco")
+        AppendTable(sb, QueryTable($"
+            SELECT COALESCE(SUM(BagsLavados), 0) AS BagsLavados,
+                   COALESCE(SUM(SacosProduzidos), 0) AS SacosProduzidos,
+                   COALESCE(SUM(SacosProduzidos) / NULLIF(SUM(BagsLavados), 0), 0) AS MediaSacasPorBag,
+                   COALESCE(SUM(Quantidade), 0) AS BagsRestantes,
+                   COALESCE(SUM(Quantidade * MediaSacasPorBag), 0) AS SacosEstimados
+            FROM ProdutoRecebido
+            WHERE BagsLavados > 0
+              AND {dateFilter};"))
+    End Sub
+
+    ''' <summary>
     ''' Writes a table as fixed-width text with 18-character columns.
     ''' </summary>
     Private Shared Sub AppendTable(sb As System.Text.StringBuilder, table As DataTable)
