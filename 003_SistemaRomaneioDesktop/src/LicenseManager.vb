@@ -205,6 +205,6 @@ Friend NotInheritable Class LicenseManager
     End Function
 
     Private Shared Function GetSha256Hex(value As String) As String
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(value)))
+        Return BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(value))).Replace("-", "")
     End Function
 End Class

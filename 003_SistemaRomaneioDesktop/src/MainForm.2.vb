@@ -77,7 +77,7 @@ Partial Public Class MainForm
 
     ''' <summary>
     ''' This one builder serves several person tables. tableName is both the tab caption and the key
-    ''' passed to SavePessoa and DeleteSelected, so producer-only fields appear only when it equals
+    ''' given to CadastroPessoaHandler as Tipo, so producer-only fields appear only when it equals
     ''' "Produtores" exactly.
     ''' </summary>
     Private Function BuildPessoaTab(tableName As String, grid As DataGridView) As TabPage
@@ -95,7 +95,7 @@ Partial Public Class MainForm
         Dim CepBox = Txt(120, "")
         AddHandler CepBox.Leave, AddressOf CepLeave
         Dim OptionCombo = CityCombo(170)
-        ' Both numeric boxes are created on every person tab because SavePessoa always takes them.
+        ' Both numeric boxes are created on every person tab because CadastroPessoaHandler always saves them.
         ' On tabs that don't show them, they are still passed with their starting values.
         Dim ValueUpDown = Money()
         Dim OtherValueUpDown = NumberBox()
@@ -111,10 +111,11 @@ Partial Public Class MainForm
         Dim save = Btn("Salvar")
         ' The lambda captures this call's local controls, so each person tab saves its own inputs
         ' and grid.
-        AddHandler save.Click, Sub() SavePessoa(tableName, NameBox, CpfCnpjBox, TelefoneBox, CepBox, OptionCombo, ValueUpDown, OtherValueUpDown, ObservacoesBox, grid)
+        Dim pessoaHandler As New CadastroPessoaHandler With {.Tipo = tableName, .NameBox = NameBox, .CpfCnpjBox = CpfCnpjBox, .TelefoneBox = TelefoneBox, .CepBox = CepBox, .OptionCombo = OptionCombo, .ValueUpDown = ValueUpDown, .OtherValueUpDown = OtherValueUpDown, .ObservacoesBox = ObservacoesBox, .PessoasGrid = grid, .Owner = Me}
+        AddHandler save.Click, AddressOf pessoaHandler.OnSaveClick
         Dim delete = Btn("Excluir cadastro")
         delete.BackColor = Color.Firebrick
-        AddHandler delete.Click, Sub() DeleteSelected(tableName, "Pessoas", $"Selecione um {tableName.TrimEnd("s"c).ToLower(CultureInfo.CurrentCulture)} para excluir.", $"Deseja excluir o cadastro de {tableName.TrimEnd("s"c).ToLower(CultureInfo.CurrentCulture)}?")
+        AddHandler delete.Click, AddressOf pessoaHandler.OnDeleteClick
         ' Producers get Salvar and Excluir side by side in a fixed 284 px row with no wrapping.
         ' Other person tabs stack the two buttons through StackButtons.
         If tableName = "Produtores" Then
@@ -153,7 +154,8 @@ Partial Public Class MainForm
         Dim save = Btn("Salvar vendedor")
         ' Every field is trimmed except the password, so spaces at its start or end are kept as
         ' typed.
-        AddHandler save.Click, Sub() VendedorRepository.Save(UsuarioBox.Text.Trim(), NomeBox.Text.Trim(), CpfCnpjBox.Text.Trim(), SenhaBox.Text, _gridVendedores)
+        Dim vendedorState As New SellerFormState With {.UsuarioBox = UsuarioBox, .NomeBox = NomeBox, .CpfCnpjBox = CpfCnpjBox, .SenhaBox = SenhaBox, .Owner = Me}
+        AddHandler save.Click, AddressOf vendedorState.OnSaveClick
         Dim delete = Btn("Excluir vendedor")
         delete.BackColor = Color.Firebrick
         AddHandler delete.Click, Sub() DeleteSelectedVendedor()
@@ -181,7 +183,8 @@ Partial Public Class MainForm
         AddField(form, "Obs.", ObservacoesBox, Nothing)
         Dim save = Btn("Salvar")
         ' The box labelled "Qtd. estoque" is passed as a Decimal, straight from Value.
-        AddHandler save.Click, Sub() ProdutoRepository.Save(ProdutoBox.Text.Trim(), ValorUpDown.Value, ObservacoesBox.Text.Trim(), _gridProdutos)
+        Dim produtoState As New ProductFormState With {.ProdutoBox = ProdutoBox, .ValorUpDown = ValorUpDown, .ObservacoesBox = ObservacoesBox, .Owner = Me}
+        AddHandler save.Click, AddressOf produtoState.OnSaveClick
         Dim delete = Btn("Excluir cadastro")
         delete.BackColor = Color.Firebrick
         AddHandler delete.Click, Sub() DeleteSelectedProduto()
@@ -225,7 +228,8 @@ Partial Public Class MainForm
         AddCompactFlowField(form, "Obs.", ObservacoesBox)
         Dim save = Btn("Salvar")
         ' Every text field is trimmed except the category, which comes from the fixed list.
-        AddHandler save.Click, Sub() SaveMotorista(NomeBox.Text.Trim(), CpfCnpjBox.Text.Trim(), CnhBox.Text.Trim(), CategoriaCombo.Text, TelefoneBox.Text.Trim(), CepBox.Text.Trim(), UfCombo.Text.Trim(), ObservacoesBox.Text.Trim(), _gridMotoristas)
+        Dim motoristaState As New DriverFormState With {.NomeBox = NomeBox, .CpfCnpjBox = CpfCnpjBox, .CnhBox = CnhBox, .CategoriaCombo = CategoriaCombo, .TelefoneBox = TelefoneBox, .CepBox = CepBox, .UfCombo = UfCombo, .ObservacoesBox = ObservacoesBox, .Owner = Me}
+        AddHandler save.Click, AddressOf motoristaState.OnSaveClick
         Dim delete = Btn("Excluir cadastro")
         delete.BackColor = Color.Firebrick
         AddHandler delete.Click, Sub() DeleteSelectedMotorista()
@@ -273,7 +277,8 @@ Partial Public Class MainForm
         AddField(form, "Banco freteiro", CorBox, Nothing)
         AddField(form, "Obs.", ObservacoesBox, Nothing)
         Dim save = Btn("Salvar")
-        AddHandler save.Click, Sub() VeiculoRepository.Save(PlacaBox.Text.Trim(), MarcaBox.Text.Trim(), ModeloBox.Text.Trim(), ProprietarioCpfCnpjBox.Text.Trim(), TelefoneBox.Text.Trim(), TipoCombo.Text.Trim(), AnoBox.Text.Trim(), CorBox.Text.Trim(), ObservacoesBox.Text.Trim(), _gridVeiculos)
+        Dim veiculoState As New VehicleFormState With {.PlacaBox = PlacaBox, .MarcaBox = MarcaBox, .ModeloBox = ModeloBox, .ProprietarioCpfCnpjBox = ProprietarioCpfCnpjBox, .TelefoneBox = TelefoneBox, .TipoCombo = TipoCombo, .AnoBox = AnoBox, .CorBox = CorBox, .ObservacoesBox = ObservacoesBox, .Owner = Me}
+        AddHandler save.Click, AddressOf veiculoState.OnSaveClick
         Dim delete = Btn("Excluir cadastro")
         delete.BackColor = Color.Firebrick
         ' Only this tab sets an explicit height on the delete button.

@@ -21,6 +21,8 @@ Partial Public Class MainForm
         End Try
     End Sub
 
+    Friend Delegate Sub VoidHandler()
+
     Friend NotInheritable Class CadastroPessoaHandler
         Public NameBox As TextBox
         Public Tipo As String

@@ -524,6 +524,24 @@ Partial Public Class MainForm
     End Sub
 
     ''' <summary>
+    ''' Saves the acerto through AcertoEditor.SaveItens, with the item grid that sits beside the
+    ''' preview in the dialog. True only when every item was saved and the acerto finalized.
+    ''' </summary>
+    Private Function SaveParticularFromTable(baseInfo As ParticularInfo, itens As DataTable, preview As RichTextBox) As Boolean
+        Dim dialogContext As New AcertoDialogContext(Nothing) With {
+            .DialogForm = preview.FindForm(),
+            .Context = New AcertoEditState(Nothing) With {.AcertoInfo = baseInfo, .ItensTable = itens, .RomaneioId = baseInfo.RomaneioId, .Owner = Me}
+        }
+        Dim editor As New AcertoEditor(Nothing) With {
+            .PreviewBox = preview,
+            .ItensGrid = preview.Parent.Controls.OfType(Of DataGridView)().First(),
+            .Parent = dialogContext
+        }
+        editor.SaveItens()
+        Return dialogContext.DialogForm.DialogResult = DialogResult.OK
+    End Function
+
+    ''' <summary>
     ''' Header fields are copied from baseInfo, while items are rebuilt from the table rows. Any
     ''' items on baseInfo are not carried over.
     ''' </summary>

@@ -10,8 +10,8 @@ Public NotInheritable Class PasswordSecurity
 
     Public Shared Function Hash(password As String) As String
         Dim salt(SaltSize - 1) As Byte
-        RandomNumberGenerator.Fill(salt)
-        Dim digest = Rfc2898DeriveBytes.Pbkdf2(password, salt, Iterations, HashAlgorithmName.SHA256, HashSize)
+        RandomNumberGenerator.Create().GetBytes(salt)
+        Dim digest = New Rfc2898DeriveBytes(password, salt, Iterations, HashAlgorithmName.SHA256).GetBytes(HashSize)
         ' Stored as "PBKDF2$iterations$salt$hash". Verify reads the iteration count from the
         ' string, so changing Iterations leaves existing hashes verifiable.
         Return $"PBKDF2${Iterations}${Convert.ToBase64String(salt)}${Convert.ToBase64String(digest)}"
@@ -26,8 +26,8 @@ Public NotInheritable Class PasswordSecurity
         Dim salt = Convert.FromBase64String(parts(2))
         Dim expected = Convert.FromBase64String(parts(3))
         ' Derives as many bytes as the stored hash holds, so a different HashSize still compares.
-        Dim actual = Rfc2898DeriveBytes.Pbkdf2(password, salt, iterationCount, HashAlgorithmName.SHA256, expected.Length)
-        ' FixedTimeEquals does not stop at the first differing byte.
-        Return CryptographicOperations.FixedTimeEquals(actual, expected)
+        Dim actual = New Rfc2898DeriveBytes(password, salt, iterationCount, HashAlgorithmName.SHA256).GetBytes(expected.Length)
+        ' Every byte pair is compared: the check does not stop at the first differing byte.
+        Return actual.Length = expected.Length AndAlso actual.Zip(expected, Function(a, b) a Xor b).Aggregate(0, Function(acc, x) acc Or x) = 0
     End Function
 End Class

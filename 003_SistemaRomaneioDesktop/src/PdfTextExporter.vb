@@ -115,7 +115,7 @@ Friend NotInheritable Class PdfTextExporter
 
         ' Characters outside Latin-1 become "?". /Length below counts these bytes, not string
         ' characters.
-        Dim contentBytes = Encoding.Latin1.GetBytes(content.ToString())
+        Dim contentBytes = Encoding.GetEncoding(28591).GetBytes(content.ToString())
         Dim header = ToAscii($"<< /Length {contentBytes.Length} >>" & vbLf & "stream" & vbLf)
         Dim trailer = ToAscii(vbLf & "endstream")
         Dim result(header.Length + contentBytes.Length + trailer.Length - 1) As Byte

@@ -5,7 +5,6 @@ Friend Module Program
     Friend Sub Main(args() As String)
         Try
             StartupTrace("Inicio")
-            Application.SetHighDpiMode(HighDpiMode.SystemAware)
             Application.EnableVisualStyles()
             Application.SetCompatibleTextRenderingDefault(False)
             StartupTrace("Antes SQLite")

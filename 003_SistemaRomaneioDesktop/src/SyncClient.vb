@@ -13,7 +13,7 @@ Public Class SyncClient
             Throw New InvalidOperationException("Informe a URL da API on-line.")
         End If
         ' A MySQL host or port is rejected here because this client only talks to the sync API.
-        If baseUrl.Contains(".mysql.", StringComparison.OrdinalIgnoreCase) OrElse baseUrl.EndsWith(":3306", StringComparison.OrdinalIgnoreCase) Then
+        If baseUrl.IndexOf(".mysql.", StringComparison.OrdinalIgnoreCase) >= 0 OrElse baseUrl.EndsWith(":3306", StringComparison.OrdinalIgnoreCase) Then
             Throw New InvalidOperationException("Informe a URL da API de sincronizacao, por exemplo http://localhost:5088. O endereco do MySQL ja fica configurado dentro da API.")
         End If
         If Not baseUrl.StartsWith("http://", StringComparison.OrdinalIgnoreCase) AndAlso
