@@ -1,0 +1,81 @@
+' The login window and the main window's cadastros and acerto, driven by their buttons.
+<Collection("Janelas")>
+Public Class JanelasTests
+
+    <Fact>
+    Public Sub LoginRecusaSenhaErradaEEntraComACerta()
+        Dim repo = TestRepository.Create()
+        Dim preencher = Function(senha As String) New Action(Of Form)(
+            Sub(login)
+                Ui.Find(Of TextBox)(login, Function(t) t.PasswordChar = Nothing).Text = "master"
+                Ui.Find(Of TextBox)(login, Function(t) t.PasswordChar <> Nothing).Text = senha
+                Ui.Click(login, "Entrar")
+            End Sub)
+
+        Using login As New LoginForm(repo)
+            Dim resultado As DialogResult
+            Dim vistas = Ui.Answering(Sub() resultado = login.ShowDialog(), preencher("errada"), "OK", preencher("master"))
+
+            Assert.Equal({"Sistema Romaneio - Login: ", "Login: Usuario ou senha invalido."}, vistas)
+            Assert.Equal(DialogResult.OK, resultado)
+            Assert.Equal("master", login.UsuarioLogin)
+        End Using
+    End Sub
+
+    ' Each kind of cadastro saved with its tab's button, then deleted with the other one (after a
+    ' Yes), which leaves the row inactive.
+    <Theory>
+    <InlineData("Produtores", "Salvar", "Excluir cadastro", "Nome=Joao", "Nome", "Joao")>
+    <InlineData("Clientes", "Salvar", "Excluir cadastro", "Nome=Cliente X", "Nome", "Cliente X")>
+    <InlineData("Vendedores", "Salvar vendedor", "Excluir vendedor", "Usuario=ana;Nome=Ana;Senha=123", "Usuario", "ana")>
+    <InlineData("Produtos", "Salvar", "Excluir cadastro", "Produto/sacaria=Saco 50 kg;Qtd. estoque=10", "Nome", "Saco 50 kg")>
+    <InlineData("Motoristas", "Salvar", "Excluir cadastro", "Nome=Pedro;CNH=123", "Nome", "Pedro")>
+    <InlineData("Veiculos", "Salvar", "Excluir cadastro", "Placa=abc1d23;Modelo=Truck", "Placa", "ABC1D23")>
+    Public Sub CadastroSalvaEExclui(aba As String, salvar As String, excluir As String, campos As String, coluna As String, valor As String)
+        Dim repo = TestRepository.Create()
+        Using form = Ui.ShowMainForm(repo)
+            Dim page = Ui.OpenTab(form, "Cadastros", aba)
+            For Each campo In campos.Split(";"c)
+                Ui.Field(page, campo.Split("="c)(0)).Text = campo.Split("="c)(1)
+            Next
+            Ui.Click(page, salvar)
+            Dim grid = Ui.Find(Of DataGridView)(page, Function(g) True)
+
+            Dim salvo = Ui.SelectRow(grid, coluna, valor)
+            Assert.Equal(1L, salvo("Ativo"))
+            Assert.Equal("", Ui.Field(page, campos.Split("="c)(0)).Text)
+
+            Dim vistas = Ui.Answering(Sub() Ui.Click(page, excluir), "Yes")
+
+            Assert.Single(vistas)
+            Assert.Equal(0L, Ui.SelectRow(grid, coluna, valor)("Ativo"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AcertoFinalizadoGravaOsItensEHabilitaEnviarFluxo()
+        Dim repo = TestRepository.Create()
+        Dim id = repo.AddRomaneio(New RomaneioInfo With {.Data = Date.Today, .Comprador = "Cliente X"})
+        repo.AddParticularItem(New RomaneioItemInfo With {.RomaneioId = id, .Produtor = "Joao", .Quantidade = 10D, .PesoUnitarioKg = 50D, .ValorQuantidade = 100D})
+        Dim novoValor = New Action(Of Form)(
+            Sub(dialog)
+                Dim itens = Ui.Find(Of DataGridView)(dialog, Function(g) True)
+                itens.Rows(0).Cells("ValorQuantidade").Value = 120D
+                Ui.Click(dialog, "Finalizar acerto")
+            End Sub)
+
+        Using form = Ui.ShowMainForm(repo)
+            Dim page = Ui.OpenTab(form, "Particulares emitidos")
+            Dim grid = Ui.Find(Of DataGridView)(page, Function(g) True)
+            Ui.SelectRow(grid, "ParticularId", id.ToString())
+
+            Dim vistas = Ui.Answering(Sub() Ui.Click(page, "Fazer acerto"), novoValor, "OK")
+
+            Assert.Contains(vistas, Function(v) v.Contains("Acerto finalizado."))
+            Assert.Equal("Acerto feito", Ui.SelectRow(grid, "ParticularId", id.ToString())("Status"))
+            Assert.Equal("Enviar fluxo", grid.SelectedRows(0).Cells("EnviarFluxoCaixa").Value)
+            Assert.Equal(120D, Convert.ToDecimal(repo.GetItensTable(id).Rows(0)("ValorQuantidade")))
+        End Using
+    End Sub
+
+End Class
