@@ -419,6 +419,8 @@ Partial Public Class MainForm
         End If
         If MessageBox.Show("Excluir este lancamento do fluxo de caixa?", "Confirmar", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
             _db.DeleteById("FluxoCaixa", id)
+            ' The next save is an insert, not an update of the deleted row.
+            _fluxoLancamentoId = 0
             RefreshAll()
         End If
     End Sub
@@ -535,6 +537,11 @@ Partial Public Class MainForm
     Private Sub FluxoGridSelectionChanged(sender As Object, e As EventArgs)
         Dim grid = TryCast(sender, DataGridView)
         If grid Is Nothing OrElse grid.SelectedRows.Count = 0 Then
+            Return
+        End If
+        ' A row the grid selects by itself on binding is dropped, so only the user's pick loads the form.
+        If Not grid.Focused Then
+            grid.ClearSelection()
             Return
         End If
         If _fluxoSaqueCreditoButton IsNot Nothing Then

@@ -51,11 +51,14 @@ Partial Public Class MainForm
         End If
 
         If _fluxoPessoa IsNot Nothing Then
-            ' First non-blank of Pessoa, Cliente, Fornecedor, Produtor wins. If all are blank, the
-            ' field is cleared.
+            ' First non-blank of Pessoa, Cliente, Vendedor, Fornecedor, Produtor wins. If all are
+            ' blank, the field is cleared.
             Dim pessoa As String = GetGridText(row, "Pessoa")
             If String.IsNullOrWhiteSpace(pessoa) Then
                 pessoa = GetGridText(row, "Cliente")
+            End If
+            If String.IsNullOrWhiteSpace(pessoa) Then
+                pessoa = GetGridText(row, "Vendedor")
             End If
             If String.IsNullOrWhiteSpace(pessoa) Then
                 pessoa = GetGridText(row, "Fornecedor")
@@ -542,8 +545,8 @@ Partial Public Class MainForm
     End Function
 
     ''' <summary>
-    ''' Header fields are copied from baseInfo, while items are rebuilt from the table rows. Any
-    ''' items on baseInfo are not carried over.
+    ''' Header fields are copied from baseInfo, while items are rebuilt from the table rows. Only
+    ''' each producer's fundo rural rate is taken from the items on baseInfo.
     ''' </summary>
     Private Shared Function BuildParticularInfoFromAcertoTable(baseInfo As ParticularInfo, table As DataTable) As ParticularInfo
         Dim info As New ParticularInfo() With {
@@ -576,7 +579,8 @@ Partial Public Class MainForm
                 .Descricao = descricao,
                 .TipoSacaria = Convert.ToString(row("TipoSacaria")),
                 .PrecoUnitario = DecimalFromRow(row, "ValorQuantidade"),
-                .Total = DecimalFromRow(row, "Quantidade") * DecimalFromRow(row, "ValorQuantidade")
+                .Total = DecimalFromRow(row, "Quantidade") * DecimalFromRow(row, "ValorQuantidade"),
+                .FundoRuralPercentual = baseInfo.Itens.Where(Function(i) String.Equals(i.Produtor, Convert.ToString(row("Produtor")), StringComparison.OrdinalIgnoreCase)).Select(Function(i) i.FundoRuralPercentual).FirstOrDefault()
             })
         Next
         Return info
