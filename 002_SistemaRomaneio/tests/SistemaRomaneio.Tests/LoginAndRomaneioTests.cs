@@ -72,14 +72,16 @@ public class LoginAndRomaneioTests : IClassFixture<RomaneioWebFactory>
         var client = _factory.CreateBrowser();
         await WebTestHost.LoginAsMasterAsync(client);
 
-        // The add-item form posts no NovoStatus; "25,50" is the pt-BR way of writing 25.50.
+        // The add-item form posts no NovoStatus; "25,50" is the pt-BR way of writing 25.50. The
+        // number input posts "12.75" with the __Invariant field the page renders beside it.
         var added = await WebTestHost.PostFormAsync(client, $"/Romaneios/Details/{id}?handler=AddItem", new Dictionary<string, string>
         {
             ["NovoItem.Lote"] = "L1",
             ["NovoItem.Produtor"] = "",
             ["NovoItem.Classificacao"] = "Especial",
             ["NovoItem.TipoEmbalagem"] = "Saco 50 kg",
-            ["NovoItem.Quantidade"] = "4",
+            ["NovoItem.Quantidade"] = "12.75",
+            ["__Invariant"] = "NovoItem.Quantidade",
             ["NovoItem.PesoUnitarioKg"] = "50",
             ["NovoItem.ValorQuantidade"] = "25,50",
             ["NovoItem.Observacoes"] = ""
@@ -88,6 +90,7 @@ public class LoginAndRomaneioTests : IClassFixture<RomaneioWebFactory>
         Assert.Equal(HttpStatusCode.Redirect, added.StatusCode);
         var item = Assert.Single((await Database.GetRomaneioAsync(id))!.Itens);
         Assert.Equal(25.50m, item.ValorQuantidade);
+        Assert.Equal(12.75m, item.Quantidade);
         Assert.Equal("Produtor Teste", item.Produtor);
 
         var deleted = await WebTestHost.PostFormAsync(client, $"/Romaneios/Details/{id}?handler=DeleteItem&itemId={item.Id}", [],
