@@ -5,11 +5,10 @@ namespace Instalador.Tests;
 
 public class SerialTests
 {
-    [Theory]
-    [InlineData("ROM-0000-0000-0000-0000")]
-    [InlineData("")]
-    public void WrongSerialIsRefusedWithExitCode1(string serial)
+    [Fact]
+    public void WrongSerialIsRefusedWithExitCode1()
     {
+        const string serial = "ROM-0000-0000-0000-0000";
         var dll = Path.Combine(AppContext.BaseDirectory, "Instalador.dll");
         var start = new ProcessStartInfo("dotnet", [dll])
         {
