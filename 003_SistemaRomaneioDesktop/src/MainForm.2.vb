@@ -109,7 +109,7 @@ Partial Public Class MainForm
         If tableName = "Produtores" Then AddField(form, "Fundo rural (%)", OtherValueUpDown, Nothing)
         AddField(form, "Obs.", ObservacoesBox, Nothing)
         Dim save = Btn("Salvar")
-        ' The lambda captures this call's local controls, so each person tab saves its own inputs
+        ' The handler holds this call's local controls, so each person tab saves its own inputs
         ' and grid.
         Dim pessoaHandler As New CadastroPessoaHandler With {.Tipo = tableName, .NameBox = NameBox, .CpfCnpjBox = CpfCnpjBox, .TelefoneBox = TelefoneBox, .CepBox = CepBox, .OptionCombo = OptionCombo, .ValueUpDown = ValueUpDown, .OtherValueUpDown = OtherValueUpDown, .ObservacoesBox = ObservacoesBox, .PessoasGrid = grid, .Owner = Me}
         AddHandler save.Click, AddressOf pessoaHandler.OnSaveClick

@@ -42,6 +42,7 @@ Partial Public Class MainForm
     Private Function BuildRelatoriosTab() As TabPage
         Dim filterHandlers As New ReportFilterHandlers(Nothing)
         filterHandlers.Owner = Me
+        _relatorioFiltros = filterHandlers
         Dim tab As New TabPage("Relatorios")
         ApplyScreenBackground(tab)
 
@@ -256,6 +257,8 @@ Partial Public Class MainForm
         FillCombo(_recebVeiculo, _db.GetNames("Veiculos"))
         FillCombo(_contaProdutorFiltro, _db.GetNames("Produtores"))
         FillCombo(_contaSafraFiltro, _db.GetSafras())
+        FillCombo(_relatorioFiltros?.ClienteCombo, _db.GetNames("Clientes"))
+        FillCombo(_relatorioFiltros?.ProdutorCombo, _db.GetNames("Produtores"))
         LoadEmpresaForm()
         ' Handlers are called directly here to recompute state that depends on the reloaded lists.
         RefreshItemDisponivel(Me, EventArgs.Empty)

@@ -523,8 +523,9 @@ Partial Public Class MainForm
     End Function
 
     Private Function SelectedFluxoCaixaId() As Integer
-        ' The grids are scanned in this order, and the first one holding a selected row with a
-        ' positive id wins. That is not necessarily the grid the user clicked last.
+        ' The entry shown in the form is the one the user picked last. With none, the grids are
+        ' scanned in this order, and the first one holding a selected row with a positive id wins.
+        If _fluxoLancamentoId > 0 Then Return _fluxoLancamentoId
         For Each grid In {_gridFluxoCaixa, _gridContaProdutor, _gridFluxoRecebimentos, _gridFluxoCreditos, _gridFluxoPagamentos, _gridFluxoAlertas}
             Dim id = SelectedId(grid)
             If id > 0 Then

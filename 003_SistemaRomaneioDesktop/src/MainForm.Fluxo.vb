@@ -418,35 +418,39 @@ Partial Public Class MainForm
                 .MultiSelect = False,
                 .DataSource = itens
             }
-            ' Only Id, PesoTotalKg and ValorTotal are locked. Quantity, unit weight and unit price
-            ' stay editable and feed the recomputed totals.
-            For Each column As DataGridViewColumn In grid.Columns
-                column.ReadOnly = IsParticularAcertoReadOnlyColumn(column.Name)
-            Next
+            ' The grid makes its columns when it is bound, on the dialog, so the set-up runs then.
+            AddHandler grid.DataBindingComplete,
+                Sub()
+                    ' Only Id, PesoTotalKg and ValorTotal are locked. Quantity, unit weight and unit price
+                    ' stay editable and feed the recomputed totals.
+                    For Each column As DataGridViewColumn In grid.Columns
+                        column.ReadOnly = IsParticularAcertoReadOnlyColumn(column.Name)
+                    Next
 
-            If grid.Columns.Contains("Id") Then
-                grid.Columns("Id").Visible = False
-            End If
-            If grid.Columns.Contains("TipoSacaria") Then
-                grid.Columns("TipoSacaria").HeaderText = "Tipo sacaria"
-            End If
-            If grid.Columns.Contains("PesoUnitarioKg") Then
-                grid.Columns("PesoUnitarioKg").HeaderText = "Peso unitario kg"
-            End If
-            If grid.Columns.Contains("ValorQuantidade") Then
-                grid.Columns("ValorQuantidade").HeaderText = "Valor unitario"
-                grid.Columns("ValorQuantidade").DefaultCellStyle.Format = "C2"
-                grid.Columns("ValorQuantidade").DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
-                grid.Columns("ValorQuantidade").Width = 130
-            End If
-            If grid.Columns.Contains("ValorTotal") Then
-                grid.Columns("ValorTotal").HeaderText = "Valor total"
-                grid.Columns("ValorTotal").DefaultCellStyle.Format = "C2"
-                grid.Columns("ValorTotal").DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
-            End If
-            If grid.Columns.Contains("PesoTotalKg") Then
-                grid.Columns("PesoTotalKg").HeaderText = "Peso total kg"
-            End If
+                    If grid.Columns.Contains("Id") Then
+                        grid.Columns("Id").Visible = False
+                    End If
+                    If grid.Columns.Contains("TipoSacaria") Then
+                        grid.Columns("TipoSacaria").HeaderText = "Tipo sacaria"
+                    End If
+                    If grid.Columns.Contains("PesoUnitarioKg") Then
+                        grid.Columns("PesoUnitarioKg").HeaderText = "Peso unitario kg"
+                    End If
+                    If grid.Columns.Contains("ValorQuantidade") Then
+                        grid.Columns("ValorQuantidade").HeaderText = "Valor unitario"
+                        grid.Columns("ValorQuantidade").DefaultCellStyle.Format = "C2"
+                        grid.Columns("ValorQuantidade").DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
+                        grid.Columns("ValorQuantidade").Width = 130
+                    End If
+                    If grid.Columns.Contains("ValorTotal") Then
+                        grid.Columns("ValorTotal").HeaderText = "Valor total"
+                        grid.Columns("ValorTotal").DefaultCellStyle.Format = "C2"
+                        grid.Columns("ValorTotal").DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
+                    End If
+                    If grid.Columns.Contains("PesoTotalKg") Then
+                        grid.Columns("PesoTotalKg").HeaderText = "Peso total kg"
+                    End If
+                End Sub
 
             Dim preview As New RichTextBox() With {.Dock = DockStyle.Fill, .ReadOnly = True, .Font = New Font("Consolas", 9.0F)}
 

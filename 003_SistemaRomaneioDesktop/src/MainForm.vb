@@ -82,6 +82,7 @@ Partial Public Class MainForm
     Private _fluxoFormaPagamento As ComboBox
     Private _fluxoParticularRomaneio As ComboBox
     Private _fluxoSaqueCreditoButton As Button
+    Private _relatorioFiltros As ReportFilterHandlers
     Private _fluxoLancamentoId As Integer = 0
     Private _fluxoOrigemAtual As String = ""
     Private _fluxoReferenciaAtual As Integer = 0

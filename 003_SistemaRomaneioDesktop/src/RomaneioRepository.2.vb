@@ -446,7 +446,8 @@ Partial Public Class RomaneioRepository
     ''' </summary>
     Public Function GetRecebimentosTable() As DataTable
         Return QueryTable("
-            SELECT Id, Pessoa AS Vendedor, Descricao, Valor, DataVencimento AS Vencimento, DataEfetiva AS Recebimento, FormaPagamento, Status, Origem, COALESCE(NULLIF(ReferenciaExibicao, ''), CAST(ReferenciaId AS TEXT)) AS Referencia, ReferenciaId
+            SELECT Id, Pessoa AS Vendedor, Descricao, Valor, DataVencimento AS Vencimento, DataEfetiva AS Recebimento, FormaPagamento, Status, Origem, COALESCE(NULLIF(ReferenciaExibicao, ''), CAST(ReferenciaId AS TEXT)) AS Referencia, ReferenciaId,
+                   Data, Categoria, Carga, ValorBruto, Descontos, Observacoes
             FROM FluxoCaixa
             WHERE Tipo = 'Entrada'
               AND Categoria <> 'Credito produtor'
@@ -467,7 +468,8 @@ Partial Public Class RomaneioRepository
                         WHEN COALESCE(s.ValorRetirado, 0) > 0 THEN 'Parcial'
                         ELSE c.Status
                    END AS StatusCredito,
-                   c.DataVencimento AS Vencimento, c.Status, c.Carga, c.Origem, COALESCE(NULLIF(c.ReferenciaExibicao, ''), CAST(c.ReferenciaId AS TEXT)) AS Referencia, c.ReferenciaId
+                   c.DataVencimento AS Vencimento, c.Status, c.Carga, c.Origem, COALESCE(NULLIF(c.ReferenciaExibicao, ''), CAST(c.ReferenciaId AS TEXT)) AS Referencia, c.ReferenciaId,
+                   c.Categoria, c.DataEfetiva, c.ValorBruto, c.Descontos, c.Observacoes
             FROM FluxoCaixa c
             LEFT JOIN (
                 SELECT ReferenciaId, COALESCE(SUM(Valor), 0) AS ValorRetirado
@@ -512,7 +514,8 @@ Partial Public Class RomaneioRepository
                    f.Status,
                    f.Origem,
                    COALESCE(NULLIF(f.ReferenciaExibicao, ''), CAST(f.ReferenciaId AS TEXT)) AS Referencia,
-                   f.ReferenciaId
+                   f.ReferenciaId,
+                   f.Tipo, f.Valor, f.DataVencimento AS Vencimento, f.DataEfetiva, f.Carga, f.ValorBruto, f.Descontos, f.Observacoes
             FROM FluxoCaixa f
             LEFT JOIN Produtores p ON p.Nome = f.Pessoa
             LEFT JOIN Romaneios r ON r.Id = f.ReferenciaId
@@ -554,7 +557,8 @@ Partial Public Class RomaneioRepository
     ''' </summary>
     Public Function GetPagamentosTable() As DataTable
         Return QueryTable("
-            SELECT Id, Pessoa AS Fornecedor, Descricao, Valor, DataVencimento AS Vencimento, DataEfetiva AS Pagamento, Status, Observacoes, Origem, COALESCE(NULLIF(ReferenciaExibicao, ''), CAST(ReferenciaId AS TEXT)) AS Referencia, ReferenciaId
+            SELECT Id, Pessoa AS Fornecedor, Descricao, Valor, DataVencimento AS Vencimento, DataEfetiva AS Pagamento, Status, Observacoes, Origem, COALESCE(NULLIF(ReferenciaExibicao, ''), CAST(ReferenciaId AS TEXT)) AS Referencia, ReferenciaId,
+                   Data, Categoria, Carga, ValorBruto, Descontos
             FROM FluxoCaixa
             WHERE Tipo = 'Saida' AND Categoria <> 'Acerto financeiro'
             ORDER BY COALESCE(NULLIF(DataVencimento, ''), Data) ASC, Id DESC;")

@@ -107,7 +107,8 @@ Partial Public Class RomaneioRepository
                        WHEN DataVencimento > date('now','localtime') AND DataVencimento <= date('now','localtime','+7 day') THEN '🟢 A vencer (até 7 dias)'
                        ELSE 'Sem alerta'
                    END AS Alerta,
-                   Pessoa, Descricao, Valor, DataVencimento AS Vencimento, Status, Categoria
+                   Pessoa, Descricao, Valor, DataVencimento AS Vencimento, Status, Categoria,
+                   Data, Tipo, Carga, DataEfetiva, FormaPagamento, ValorBruto, Descontos, Observacoes
             FROM FluxoCaixa
             WHERE DataVencimento <> ''
               AND (
@@ -466,6 +467,9 @@ Partial Public Class RomaneioRepository
                 command.ExecuteNonQuery()
             End Using
         End Using
+        ' The typed credit is kept as a "Credito produtor" entry: the credit rebuild counts it and
+        ' a withdrawal can draw on it.
+        If tableName = "Produtores" AndAlso credito > 0D Then AddCreditoProdutorManual(nome.Trim(), credito)
     End Sub
 
     Public Sub AddProduto(nome As String, quantidadeEstoque As Decimal, observacoes As String)

@@ -257,14 +257,14 @@ Partial Public Class RomaneioRepository
             WHERE LOWER(r.Comprador) = LOWER('{clienteSql}') AND {romaneioFilter};"))
         ' The net value is ValorLiquido when it is nonzero, otherwise Valor. An entry with a NULL
         ' Status adds to ValorLiquido but to neither ValorPago nor ValorPendente, because
-        ' LOWER(NULL) compared with 'pago' is NULL and falls to ELSE 0.
+        ' LOWER(NULL) compared with 'pago' and 'recebido' is NULL and falls to ELSE 0.
         AppendTable(sb, QueryTable($"
             SELECT COUNT(*) AS Lancamentos,
                    COALESCE(SUM(fc.ValorBruto), 0) AS ValorBruto,
                    COALESCE(SUM(fc.Descontos), 0) AS Descontos,
                    COALESCE(SUM(CASE WHEN fc.ValorLiquido <> 0 THEN fc.ValorLiquido ELSE fc.Valor END), 0) AS ValorLiquido,
-                   COALESCE(SUM(CASE WHEN LOWER(fc.Status) = 'pago' THEN CASE WHEN fc.ValorLiquido <> 0 THEN fc.ValorLiquido ELSE fc.Valor END ELSE 0 END), 0) AS ValorPago,
-                   COALESCE(SUM(CASE WHEN LOWER(fc.Status) <> 'pago' THEN CASE WHEN fc.ValorLiquido <> 0 THEN fc.ValorLiquido ELSE fc.Valor END ELSE 0 END), 0) AS ValorPendente
+                   COALESCE(SUM(CASE WHEN LOWER(fc.Status) IN ('pago', 'recebido') THEN CASE WHEN fc.ValorLiquido <> 0 THEN fc.ValorLiquido ELSE fc.Valor END ELSE 0 END), 0) AS ValorPago,
+                   COALESCE(SUM(CASE WHEN LOWER(fc.Status) NOT IN ('pago', 'recebido') THEN CASE WHEN fc.ValorLiquido <> 0 THEN fc.ValorLiquido ELSE fc.Valor END ELSE 0 END), 0) AS ValorPendente
             FROM FluxoCaixa fc
             WHERE LOWER(fc.Pessoa) = LOWER('{clienteSql}') AND {fluxoFilter};"))
         sb.AppendLine()
@@ -374,8 +374,8 @@ Partial Public Class RomaneioRepository
                    COALESCE(SUM(fc.ValorBruto), 0) AS ValorBruto,
                    COALESCE(SUM(fc.Descontos), 0) AS Descontos,
                    COALESCE(SUM(CASE WHEN fc.ValorLiquido <> 0 THEN fc.ValorLiquido ELSE fc.Valor END), 0) AS ValorLiquido,
-                   COALESCE(SUM(CASE WHEN LOWER(fc.Status) = 'pago' THEN CASE WHEN fc.ValorLiquido <> 0 THEN fc.ValorLiquido ELSE fc.Valor END ELSE 0 END), 0) AS ValorPago,
-                   COALESCE(SUM(CASE WHEN LOWER(fc.Status) <> 'pago' THEN CASE WHEN fc.ValorLiquido <> 0 THEN fc.ValorLiquido ELSE fc.Valor END ELSE 0 END), 0) AS ValorPendente
+                   COALESCE(SUM(CASE WHEN LOWER(fc.Status) IN ('pago', 'recebido') THEN CASE WHEN fc.ValorLiquido <> 0 THEN fc.ValorLiquido ELSE fc.Valor END ELSE 0 END), 0) AS ValorPago,
+                   COALESCE(SUM(CASE WHEN LOWER(fc.Status) NOT IN ('pago', 'recebido') THEN CASE WHEN fc.ValorLiquido <> 0 THEN fc.ValorLiquido ELSE fc.Valor END ELSE 0 END), 0) AS ValorPendente
             FROM FluxoCaixa fc
             WHERE LOWER(fc.Pessoa) = LOWER('{produtorSql}') AND {fluxoFilter};"))
         sb.AppendLine()

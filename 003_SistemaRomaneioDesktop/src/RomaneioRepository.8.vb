@@ -27,13 +27,20 @@ Partial Public Class RomaneioRepository
 
     Public Sub FinalizarAcertoParticularEmitido(romaneioId As Integer)
         If romaneioId <= 0 Then Throw New ArgumentException("Particular invalido.")
+        Dim info = GetParticularInfo(romaneioId)
         Using connection = OpenConnection()
             Using command = connection.CreateCommand()
-                ' Only the shipment status changes here. The ledger entry is settled separately by
+                ' The shipment status changes here, and the rural-fund deductions and credits
+                ' follow the settled items. The ledger entry is settled separately by
                 ' FinalizarAcertoParticular.
                 command.CommandText = "UPDATE Romaneios SET Status = 'Acerto feito' WHERE Id = $id;"
                 command.Parameters.AddWithValue("$id", romaneioId)
                 command.ExecuteNonQuery()
+            End Using
+            Using transaction = connection.BeginTransaction()
+                RecalcularFundoRuralParticular(connection, transaction, info)
+                RecalcularCreditosProdutores(connection, transaction)
+                transaction.Commit()
             End Using
         End Using
     End Sub

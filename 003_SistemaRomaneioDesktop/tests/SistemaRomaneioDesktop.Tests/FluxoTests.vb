@@ -58,4 +58,62 @@ Public Class FluxoTests
         End Using
     End Sub
 
+    ' A credit typed on the producer's cadastro stays through a later cash-flow change, as a
+    ' credit the Credito sub-tab lists for withdrawal.
+    <Fact>
+    Public Sub CreditoDoCadastroFicaAposOutroLancamento()
+        Dim repo = TestRepository.Create()
+        repo.AddPessoa("Produtores", "Joao", "", "", "", "", 1000D, 0D, "")
+        repo.AddFluxoCaixa(Date.Today, "Entrada", "Conta a receber", "Cliente X", "Venda 1", 500D, Date.Today, Nothing, "Pendente", "", 500D, 0D, 500D, "")
+
+        Assert.Equal(1000D, Convert.ToDecimal(repo.GetPessoasTable("Produtores").Rows(0)("Credito")))
+        Assert.Equal("Joao=1000", repo.GetCreditosProdutorTable().Rows.Cast(Of DataRow)().Select(Function(r) $"{r("Produtor")}={r("SaldoCredito")}").Single())
+    End Sub
+
+    ' A row settled from its sub-tab keeps the date, category, load and notes it was stored with.
+    <Theory>
+    <InlineData("Recebimentos", "Entrada", "Conta a receber", "Recebido")>
+    <InlineData("Pagamentos", "Saida", "Adiantamento produtor", "Pago")>
+    Public Sub QuitarPelaSubAbaMantemOQueNaoMudou(aba As String, tipo As String, categoria As String, quitacao As String)
+        Dim repo = TestRepository.Create()
+        repo.AddPessoa("Produtores", "Joao", "", "", "", "", 0D, 0D, "")
+        Dim data = Date.Today.AddDays(-5)
+        repo.AddFluxoCaixa(data, tipo, categoria, "Joao", "Lancamento", 300D, Date.Today, Nothing, "Pendente", "C-01", 300D, 0D, 300D, "Obs 1")
+
+        Using form = Ui.ShowMainForm(repo)
+            Dim fluxo = Ui.OpenTab(form, "Fluxo caixa")
+            Dim grid = Ui.Find(Of DataGridView)(Ui.OpenTab(fluxo, aba), Function(g) True)
+            grid.Focus()
+            Ui.SelectRow(grid, "Descricao", "Lancamento")
+            Ui.Find(Of CheckBox)(fluxo, Function(c) c.Text = quitacao).Checked = True
+            Ui.Click(fluxo, "Salvar lancamento")
+
+            Dim salvo = Lancamentos(repo).Rows(0)
+            Assert.Equal({data.ToString("yyyy-MM-dd"), tipo, categoria, "C-01", "Obs 1", quitacao},
+                         {"Data", "Tipo", "Categoria", "Carga", "Observacoes", "Status"}.Select(Function(c) salvo(c).ToString()))
+            ' An advance still draws on the producer's credit.
+            Assert.Equal(If(tipo = "Saida", -300D, 0D), Convert.ToDecimal(repo.GetPessoasTable("Produtores").Rows(0)("Credito")))
+        End Using
+    End Sub
+
+    ' Excluir lancamento deletes the entry picked last, whatever other grid holds a selection.
+    <Fact>
+    Public Sub ExcluiOLancamentoEscolhidoPorUltimo()
+        Dim repo = TestRepository.Create()
+        repo.AddFluxoCaixa(Date.Today, "Entrada", "Conta a receber", "Cliente X", "Venda A", 100D, Date.Today, Nothing, "Pendente", "", 100D, 0D, 100D, "")
+        repo.AddFluxoCaixa(Date.Today, "Saida", "Conta a pagar", "Fornecedor Y", "Compra B", 200D, Date.Today, Nothing, "Pendente", "", 200D, 0D, 200D, "")
+
+        Using form = Ui.ShowMainForm(repo)
+            Dim fluxo = Ui.OpenTab(form, "Fluxo caixa")
+            For Each escolha In {Tuple.Create("Todos", "Venda A"), Tuple.Create("Pagamentos", "Compra B")}
+                Dim grid = Ui.Find(Of DataGridView)(Ui.OpenTab(fluxo, escolha.Item1), Function(g) True)
+                grid.Focus()
+                Ui.SelectRow(grid, "Descricao", escolha.Item2)
+            Next
+            Ui.Answering(Sub() Ui.Click(fluxo, "Excluir lancamento"), "Yes")
+
+            Assert.Equal("Venda A", Lancamentos(repo).Rows.Cast(Of DataRow)().Single()("Descricao"))
+        End Using
+    End Sub
+
 End Class

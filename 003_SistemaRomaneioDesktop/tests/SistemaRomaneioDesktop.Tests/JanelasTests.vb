@@ -78,4 +78,19 @@ Public Class JanelasTests
         End Using
     End Sub
 
+    ' A client saved in Cadastros can be picked at once in Relatorios.
+    <Fact>
+    Public Sub RelatoriosListaOClienteRecemCadastrado()
+        Dim repo = TestRepository.Create()
+        Using form = Ui.ShowMainForm(repo)
+            Dim clientes = Ui.OpenTab(form, "Cadastros", "Clientes")
+            Ui.Field(clientes, "Nome").Text = "Cliente X"
+            Ui.Click(clientes, "Salvar")
+
+            Dim combo = DirectCast(Ui.Field(Ui.OpenTab(form, "Relatorios"), "Cliente"), ComboBox)
+
+            Assert.Contains("Cliente X", combo.Items.Cast(Of String)())
+        End Using
+    End Sub
+
 End Class

@@ -32,4 +32,62 @@ Public Class ParticularTests
         End Using
     End Sub
 
+    ' The acerto window's item grid hides the Id, locks the totals and names its columns.
+    <Fact>
+    Public Sub AcertoEscondeOIdETravaOsTotais()
+        Dim repo = TestRepository.Create()
+        Dim id = repo.AddRomaneio(New RomaneioInfo With {.Data = Date.Today, .Comprador = "Cliente X"})
+        repo.AddParticularItem(New RomaneioItemInfo With {.RomaneioId = id, .Produtor = "Joao", .Quantidade = 10D, .PesoUnitarioKg = 50D, .ValorQuantidade = 100D})
+        Dim colunas As String = ""
+        Dim ler = New Action(Of Form)(
+            Sub(dialog)
+                Dim itens = Ui.Find(Of DataGridView)(dialog, Function(g) True)
+                colunas = $"{itens.Columns("Id").Visible} {itens.Columns("ValorTotal").ReadOnly} {itens.Columns("ValorQuantidade").HeaderText}"
+                Ui.Click(dialog, "Cancelar")
+            End Sub)
+
+        Using form = Ui.ShowMainForm(repo)
+            Dim page = Ui.OpenTab(form, "Particulares emitidos")
+            Ui.SelectRow(Ui.Find(Of DataGridView)(page, Function(g) True), "ParticularId", id.ToString())
+
+            Ui.Answering(Sub() Ui.Click(page, "Fazer acerto"), ler)
+
+            Assert.Equal("False True Valor unitario", colunas)
+        End Using
+    End Sub
+
+    ' After Finalizar acerto the fundo rural follows the settled quantities: invoice 5.000 split
+    ' over Antonio 8.000 at 1,5 % and Bento 2.500 at 2 % gives 57,14 + 23,81.
+    <Fact>
+    Public Sub AcertoRecalculaOFundoRural()
+        Dim repo = TestRepository.Create()
+        repo.AddPessoa("Produtores", "Antonio", "", "", "", "", 0D, 1.5D, "")
+        repo.AddPessoa("Produtores", "Bento", "", "", "", "", 0D, 2D, "")
+        Dim id = repo.AddRomaneio(New RomaneioInfo With {.Data = Date.Today, .Comprador = "Cliente X"})
+        repo.AddParticularItem(New RomaneioItemInfo With {.RomaneioId = id, .Produtor = "Antonio", .Quantidade = 100D, .PesoUnitarioKg = 50D, .ValorQuantidade = 80D})
+        repo.AddParticularItem(New RomaneioItemInfo With {.RomaneioId = id, .Produtor = "Bento", .Quantidade = 60D, .PesoUnitarioKg = 50D, .ValorQuantidade = 50D})
+        Dim info = repo.GetParticularInfo(id)
+        info.ValorNotaFiscal = 5000D
+        info.FundoRuralFlag = "Com fundo rural"
+        repo.SaveParticularInfo(info, False, True)
+        Dim menosBento = New Action(Of Form)(
+            Sub(dialog)
+                Dim itens = Ui.Find(Of DataGridView)(dialog, Function(g) True)
+                itens.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("Produtor").Value) = "Bento").Cells("Quantidade").Value = 50D
+                Ui.Click(dialog, "Finalizar acerto")
+            End Sub)
+
+        Using form = Ui.ShowMainForm(repo)
+            Dim page = Ui.OpenTab(form, "Particulares emitidos")
+            Dim grid = Ui.Find(Of DataGridView)(page, Function(g) True)
+            Ui.SelectRow(grid, "ParticularId", id.ToString())
+
+            Ui.Answering(Sub() Ui.Click(page, "Fazer acerto"), menosBento, "OK")
+
+            Assert.Equal(80.95D, Math.Round(Convert.ToDecimal(Ui.SelectRow(grid, "ParticularId", id.ToString())("Descontos")), 2))
+            Dim creditos = repo.GetPessoasTable("Produtores").Rows.Cast(Of DataRow)().OrderBy(Function(r) r("Nome")).Select(Function(r) Math.Round(Convert.ToDecimal(r("Credito")), 2))
+            Assert.Equal({-57.14D, -23.81D}, creditos)
+        End Using
+    End Sub
+
 End Class

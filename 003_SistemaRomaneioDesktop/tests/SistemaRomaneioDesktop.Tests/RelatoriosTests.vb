@@ -112,4 +112,16 @@ Public Class RelatoriosTests
         Assert.Contains("1.466,21", texto)
     End Sub
 
+    ' A receivable settled as Recebido counts as paid in the client's report.
+    <Fact>
+    Public Sub RelatorioDoClienteContaORecebidoComoPago()
+        Dim repo = TestRepository.Create()
+        repo.AddFluxoCaixa(Inicio, "Entrada", "Conta a receber", "Cliente X", "Venda 1", 5500D, Inicio, Inicio, "Recebido", "", 5500D, 0D, 5500D, "")
+
+        Dim texto = repo.BuildClientePeriodoReport("Cliente X", Inicio, Fim)
+
+        ' ValorLiquido, ValorPago and ValorPendente.
+        Assert.Contains("R$ 5.500,00       R$ 5.500,00       R$ 0,00", texto)
+    End Sub
+
 End Class
