@@ -8,7 +8,7 @@ using Xunit;
 namespace SistemaRomaneio.Tests;
 
 /// <summary>
-/// The pages of issue 4, posted as their forms post them (pt-BR numbers and dates).
+/// The site's pages, posted as their forms post them (pt-BR numbers and dates).
 /// </summary>
 public class PaginasTests : IClassFixture<RomaneioWebFactory>
 {
@@ -129,8 +129,14 @@ public class PaginasTests : IClassFixture<RomaneioWebFactory>
         Assert.Equal(HttpStatusCode.OK, recusado.StatusCode);
         Assert.Contains("Informe pelo menos um item completo do particular.", await recusado.Content.ReadAsStringAsync());
 
-        // Rows 0 and 1 complete (600 of Produtor Fundo, 600 of another), rows 2-5 left blank.
+        // A number box left empty in another row refuses the sale, with the message beside it.
         Item(campos, 0, "Produtor Fundo", "10", "60,00");
+        Item(campos, 1, "Produtor Outro", "", "30,00");
+        var semQuantidade = await WebTestHost.PostFormAsync(client, "/Particular", campos);
+        Assert.Equal(HttpStatusCode.OK, semQuantidade.StatusCode);
+        Assert.Matches("data-valmsg-for=\"Input.Itens\\[1\\].Quantidade\"[^>]*>[^<]+<", await semQuantidade.Content.ReadAsStringAsync());
+
+        // Rows 0 and 1 complete (600 of Produtor Fundo, 600 of another), rows 2-5 left blank.
         Item(campos, 1, "Produtor Outro", "20", "30,00");
         var salvo = await WebTestHost.PostFormAsync(client, "/Particular", campos);
         Assert.Equal("/Particular", salvo.Headers.Location!.OriginalString);
@@ -138,9 +144,9 @@ public class PaginasTests : IClassFixture<RomaneioWebFactory>
 
         // Fundo rural: 1,5% of the invoice share of Produtor Fundo (1000 x 600/1200) = 7,50.
         var acertos = Money(await client.GetStringAsync("/FluxoCaixa?aba=Acertos"));
-        Assert.Contains("<td>R$ 1.200,00</td>", acertos);
-        Assert.Contains("<td>R$ 7,50</td>", acertos);
-        Assert.Contains("<td>R$ 1.192,50</td>", acertos);
+        Assert.Contains(">R$ 1.200,00</td>", acertos);
+        Assert.Contains(">R$ 7,50</td>", acertos);
+        Assert.Contains(">R$ 1.192,50</td>", acertos);
     }
 
     [Fact]
@@ -163,7 +169,7 @@ public class PaginasTests : IClassFixture<RomaneioWebFactory>
             Assert.Equal($"/FluxoCaixa?aba={aba}", lancado.Headers.Location!.OriginalString);
             var html = Money(await client.GetStringAsync(lancado.Headers.Location.OriginalString));
             Assert.Contains($"<td>Lancamento {tipo}</td>", html);
-            Assert.Contains("<td>R$ 100,50</td>", html);
+            Assert.Contains(">R$ 100,50</td>", html);
         }
 
         var todos = await client.GetStringAsync("/FluxoCaixa?aba=Todos");
@@ -192,7 +198,7 @@ public class PaginasTests : IClassFixture<RomaneioWebFactory>
         Assert.Equal("/PrestacaoContas", salvo.Headers.Location!.OriginalString);
         var html = Money(await client.GetStringAsync("/PrestacaoContas"));
         Assert.Contains("Retirada cadastrada com sucesso.", html);
-        Assert.Contains("<td>-R$ 50,00</td>", html);
+        Assert.Contains(">-R$ 50,00</td>", html);
 
         var retirada = (await Database.GetRetiradasPrestacaoAsync()).Single(item => item.Nome == "Produtor Retirada");
         await WebTestHost.PostFormAsync(client, "/PrestacaoContas?handler=Delete", Fields("id", retirada.Id.ToString()));
