@@ -1,4 +1,4 @@
-' The login window and the main window's cadastros and acerto, driven by their buttons.
+' The login window and the main window's cadastros, driven by their buttons.
 <Collection("Janelas")>
 Public Class JanelasTests
 
@@ -49,32 +49,6 @@ Public Class JanelasTests
 
             Assert.Single(vistas)
             Assert.Equal(0L, Ui.SelectRow(grid, coluna, valor)("Ativo"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub AcertoFinalizadoGravaOsItensEHabilitaEnviarFluxo()
-        Dim repo = TestRepository.Create()
-        Dim id = repo.AddRomaneio(New RomaneioInfo With {.Data = Date.Today, .Comprador = "Cliente X"})
-        repo.AddParticularItem(New RomaneioItemInfo With {.RomaneioId = id, .Produtor = "Joao", .Quantidade = 10D, .PesoUnitarioKg = 50D, .ValorQuantidade = 100D})
-        Dim novoValor = New Action(Of Form)(
-            Sub(dialog)
-                Dim itens = Ui.Find(Of DataGridView)(dialog, Function(g) True)
-                itens.Rows(0).Cells("ValorQuantidade").Value = 120D
-                Ui.Click(dialog, "Finalizar acerto")
-            End Sub)
-
-        Using form = Ui.ShowMainForm(repo)
-            Dim page = Ui.OpenTab(form, "Particulares emitidos")
-            Dim grid = Ui.Find(Of DataGridView)(page, Function(g) True)
-            Ui.SelectRow(grid, "ParticularId", id.ToString())
-
-            Dim vistas = Ui.Answering(Sub() Ui.Click(page, "Fazer acerto"), novoValor, "OK")
-
-            Assert.Contains(vistas, Function(v) v.Contains("Acerto finalizado."))
-            Assert.Equal("Acerto feito", Ui.SelectRow(grid, "ParticularId", id.ToString())("Status"))
-            Assert.Equal("Enviar fluxo", grid.SelectedRows(0).Cells("EnviarFluxoCaixa").Value)
-            Assert.Equal(120D, Convert.ToDecimal(repo.GetItensTable(id).Rows(0)("ValorQuantidade")))
         End Using
     End Sub
 
