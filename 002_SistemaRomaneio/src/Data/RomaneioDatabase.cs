@@ -1948,8 +1948,10 @@ public class RomaneioDatabase
     private async Task SeedMasterUserAsync(SqliteConnection connection)
     {
         var usuario = _configuration["MasterUser:Usuario"] ?? "master";
+        var senha = _configuration["MasterUser:Senha"];
 
-        if (await UsuarioExistsAsync(connection, usuario))
+        // Without a password in the settings (appsettings.json holds one) no master is made.
+        if (string.IsNullOrEmpty(senha) || await UsuarioExistsAsync(connection, usuario))
         {
             return;
         }
@@ -1961,7 +1963,7 @@ public class RomaneioDatabase
             """;
         command.Parameters.AddWithValue("$usuario", usuario);
         command.Parameters.AddWithValue("$nome", _configuration["MasterUser:Nome"] ?? "carlos pereira");
-        command.Parameters.AddWithValue("$senhaHash", PasswordSecurity.Hash(_configuration["MasterUser:Senha"] ?? "CHANGE_ME_MASTER_PASSWORD"));
+        command.Parameters.AddWithValue("$senhaHash", PasswordSecurity.Hash(senha));
         command.Parameters.AddWithValue("$criadoEm", DateTime.UtcNow.ToString("O"));
         await command.ExecuteNonQueryAsync();
     }

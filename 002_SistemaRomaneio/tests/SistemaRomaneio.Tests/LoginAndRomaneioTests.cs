@@ -43,6 +43,12 @@ public class LoginAndRomaneioTests : IClassFixture<RomaneioWebFactory>
         Assert.Equal(HttpStatusCode.OK, response.StatusCode);
         Assert.Contains("Usuario ou senha invalidos.", await response.Content.ReadAsStringAsync());
         Assert.Equal(HttpStatusCode.Redirect, (await client.GetAsync("/Index")).StatusCode);
+
+        // With no master password in the settings, no master is made with a password of its own.
+        using var semSenha = new RomaneioWebFactory();
+        semSenha.Settings.Remove("MasterUser:Senha");
+        var semMaster = await WebTestHost.LoginAsync(semSenha.CreateBrowser(), WebTestHost.MasterUsuario, "CHANGE_ME_MASTER_PASSWORD");
+        Assert.Equal(HttpStatusCode.OK, semMaster.StatusCode);
     }
 
     [Fact]
