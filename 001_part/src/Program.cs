@@ -56,9 +56,15 @@ internal class Program
                 await payloadStream.CopyToAsync(tempFile);
             }
             // Overwrite is on, so running the installer again replaces files that were installed
-            // before.
-            ZipFile.ExtractToDirectory(tempZip, installDir, true);
-            File.Delete(tempZip);
+            // before. The temporary copy is deleted even when the extraction fails.
+            try
+            {
+                ZipFile.ExtractToDirectory(tempZip, installDir, true);
+            }
+            finally
+            {
+                File.Delete(tempZip);
+            }
 
             // %~dp0 points the scripts at their own folder, so they work from any current
             // directory.
