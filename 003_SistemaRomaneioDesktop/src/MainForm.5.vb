@@ -151,9 +151,9 @@ Partial Public Class MainForm
         Dim text = Convert.ToString(value)
         If String.IsNullOrWhiteSpace(text) Then Return False
 
-        ' pt-BR is tried first, so text valid under both cultures takes the pt-BR reading. For
-        ' example, "1.234,50" gives 1234.50. Invariant is only the fallback.
-        If Decimal.TryParse(text, NumberStyles.Number, CultureInfo.GetCultureInfo("pt-BR"), number) Then Return True
+        ' The machine's culture, which the grids' text is written in, is tried first. Under pt-BR,
+        ' "1.234,50" gives 1234.50. Invariant is only the fallback.
+        If Decimal.TryParse(text, NumberStyles.Number, CultureInfo.CurrentCulture, number) Then Return True
         Return Decimal.TryParse(text, NumberStyles.Number, CultureInfo.InvariantCulture, number)
     End Function
 
@@ -269,10 +269,10 @@ Partial Public Class MainForm
         Dim id = SelectedId(_gridRomaneios)
         If id <= 0 Then Return
         Try
-            ' The status text is set before the database call. RefreshAll and the success message
-            ' run only if that call does not throw.
-            _romStatus.Text = "Fechado"
+            ' The status text is set only after the database call succeeds. RefreshAll and the
+            ' success message run only if that call does not throw.
             _db.UpdateStatus(id, "Fechado")
+            _romStatus.Text = "Fechado"
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Fechar romaneio", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
@@ -377,6 +377,12 @@ Partial Public Class MainForm
     Private Sub SaveProdutoRecebidoClick(sender As Object, e As EventArgs)
         If String.IsNullOrWhiteSpace(_recebProdutor.Text) OrElse _recebQuantidade.Value <= 0D Then
             MessageBox.Show("Informe produtor e quantidade.")
+            Return
+        End If
+        ' The freight entry needs a carrier; asked before the receipt is stored, so that a refusal
+        ' stores nothing and a retry makes no second receipt.
+        If _recebValorFreteRoca.Value > 0D AndAlso String.IsNullOrWhiteSpace(_recebMotorista.Text) AndAlso String.IsNullOrWhiteSpace(_recebVeiculo.Text) Then
+            MessageBox.Show("Informe o freteiro no cadastro do veiculo, ou informe motorista/veiculo para lancar o frete.")
             Return
         End If
         Dim prazoDias = PromptPrazoRecebimento()

@@ -167,8 +167,9 @@ Partial Public Class RomaneioRepository
             Return False
         End If
 
-        ' pt-BR is tried first, so "1.234,56" reads as 1234.56.
-        If Decimal.TryParse(text, NumberStyles.Number, CultureInfo.GetCultureInfo("pt-BR"), number) Then
+        ' The machine's culture, which FillTable wrote the text in, is tried first, so under pt-BR
+        ' "1.234,56" reads as 1234.56, and elsewhere "1234.5" does not become 12345.
+        If Decimal.TryParse(text, NumberStyles.Number, CultureInfo.CurrentCulture, number) Then
             Return True
         End If
 

@@ -197,8 +197,9 @@ Partial Public Class RomaneioRepository
 
                 For Each item In itens
                     Dim percentual = item.Item3
-                    ' Producers without a positive percentage get no deduction row. Values that
-                    ' round to zero or less are dropped as well.
+                    ' Producers without a positive percentage get no deduction row. Values of
+                    ' zero or less are dropped as well; values are kept unrounded, as the preview
+                    ' (ParticularInfo.TotalFundoRural) computes them.
                     If percentual <= 0 Then Continue For
                     Dim baseProdutor = info.ValorNotaFiscal
                     ' The invoice value is split across producers by their share of the goods.

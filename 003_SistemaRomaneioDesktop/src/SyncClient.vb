@@ -74,7 +74,9 @@ Public Class SyncClient
 
         Try
             Return Await SendAsync(baseUrl, apiToken, jsonPayload)
-        Catch ex As Exception
+        Catch ex As HttpRequestException
+            ' Only an API that could not be reached is started and tried again; an answer or a
+            ' timeout reaches the caller as it is, so a push is never sent twice.
             firstError = ex
         End Try
 

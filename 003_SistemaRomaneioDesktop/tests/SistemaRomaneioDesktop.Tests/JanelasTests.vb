@@ -52,6 +52,32 @@ Public Class JanelasTests
         End Using
     End Sub
 
+    ' A receipt with freight but no driver or vehicle is refused before anything is stored; with
+    ' a driver it is stored with the freight to pay him, and Excluir (after a Yes) removes it.
+    <Fact>
+    Public Sub RecebimentoSalvaComFreteEExclui()
+        Dim repo = TestRepository.Create()
+        Using form = Ui.ShowMainForm(repo)
+            Dim page = Ui.OpenTab(form, "Recebimento")
+            Ui.Field(page, "PRODUTOR").Text = "Joao"
+            DirectCast(Ui.Field(page, "QUANTIDADE"), NumericUpDown).Value = 20D
+            DirectCast(Ui.Field(page, "VL FRETE ROÇA"), NumericUpDown).Value = 150D
+
+            Dim vistas = Ui.Answering(Sub() Ui.Click(page, "Salvar"), "OK")
+            Assert.Contains("Informe o freteiro", Assert.Single(vistas))
+            Assert.Equal(0, repo.GetProdutoRecebidoTable().Rows.Count)
+
+            Ui.Field(page, "MOTORISTA").Text = "Pedro"
+            Ui.Answering(Sub() Ui.Click(page, "Salvar"), "OK")
+            Assert.Equal("Joao", repo.GetProdutoRecebidoTable().Rows.Cast(Of DataRow)().Single()("Produtor"))
+            Assert.Equal("Pedro=150", repo.GetFluxoCaixaTable().Rows.Cast(Of DataRow)().Select(Function(r) $"{r("Pessoa")}={r("Valor")}").Single())
+
+            Ui.SelectRow(Ui.Find(Of DataGridView)(page, Function(g) True), "Produtor", "Joao")
+            Ui.Answering(Sub() Ui.Click(page, "Excluir"), "Yes")
+            Assert.Equal(0, repo.GetProdutoRecebidoTable().Rows.Count)
+        End Using
+    End Sub
+
     ' A client saved in Cadastros can be picked at once in Relatorios.
     <Fact>
     Public Sub RelatoriosListaOClienteRecemCadastrado()

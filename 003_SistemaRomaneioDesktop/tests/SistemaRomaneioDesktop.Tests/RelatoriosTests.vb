@@ -112,16 +112,17 @@ Public Class RelatoriosTests
         Assert.Contains("1.466,21", texto)
     End Sub
 
-    ' A receivable settled as Recebido counts as paid in the client's report.
+    ' A receivable settled as Recebido counts as paid in the client's report, and its cents stay
+    ' cents whatever the machine's culture.
     <Fact>
     Public Sub RelatorioDoClienteContaORecebidoComoPago()
         Dim repo = TestRepository.Create()
-        repo.AddFluxoCaixa(Inicio, "Entrada", "Conta a receber", "Cliente X", "Venda 1", 5500D, Inicio, Inicio, "Recebido", "", 5500D, 0D, 5500D, "")
+        repo.AddFluxoCaixa(Inicio, "Entrada", "Conta a receber", "Cliente X", "Venda 1", 5500.5D, Inicio, Inicio, "Recebido", "", 5500.5D, 0D, 5500.5D, "")
 
         Dim texto = repo.BuildClientePeriodoReport("Cliente X", Inicio, Fim)
 
         ' ValorLiquido, ValorPago and ValorPendente.
-        Assert.Contains("R$ 5.500,00       R$ 5.500,00       R$ 0,00", texto)
+        Assert.Contains("R$ 5.500,50       R$ 5.500,50       R$ 0,00", texto)
     End Sub
 
 End Class
