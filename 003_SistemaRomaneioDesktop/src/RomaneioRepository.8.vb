@@ -197,9 +197,8 @@ Partial Public Class RomaneioRepository
 
                 For Each item In itens
                     Dim percentual = item.Item3
-                    ' Producers without a positive percentage get no deduction row. Values of
-                    ' zero or less are dropped as well; values are kept unrounded, as the preview
-                    ' (ParticularInfo.TotalFundoRural) computes them.
+                    ' Producers without a positive percentage get no deduction row. Values that
+                    ' round to zero or less are dropped as well.
                     If percentual <= 0 Then Continue For
                     Dim baseProdutor = info.ValorNotaFiscal
                     ' The invoice value is split across producers by their share of the goods.
@@ -207,7 +206,7 @@ Partial Public Class RomaneioRepository
                     ' is 800 * 600 / 1000 = 480, and at 1.5% A's deduction is 7.20. With no goods
                     ' total, each producer's base is the whole invoice value.
                     If totalMercadorias > 0 Then baseProdutor = (info.ValorNotaFiscal * item.Item2) / totalMercadorias
-                    Dim valor = (baseProdutor * percentual) / 100D
+                    Dim valor = Math.Round((baseProdutor * percentual) / 100D, 2, MidpointRounding.AwayFromZero)
                     If valor > 0 Then
                         descontos.Add(Tuple.Create(item.Item1, percentual, valor))
                     End If
