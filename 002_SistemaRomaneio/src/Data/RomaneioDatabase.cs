@@ -1046,19 +1046,19 @@ public class RomaneioDatabase
                 continue;
             }
 
-            await using (var delete = connection.CreateCommand())
+            await using (var insert = connection.CreateCommand())
             {
-                delete.Transaction = transaction;
-                delete.CommandText = """
+                insert.Transaction = transaction;
+                insert.CommandText = """
                     INSERT INTO ParticularFundoRuralDescontos (RomaneioId, Produtor, Percentual, Valor, CriadoEm)
                     VALUES ($romaneioId, $produtor, $percentual, $valor, $criadoEm);
                     """;
-                delete.Parameters.AddWithValue("$romaneioId", romaneioId);
-                delete.Parameters.AddWithValue("$produtor", grupo.Key);
-                delete.Parameters.AddWithValue("$percentual", percentual);
-                delete.Parameters.AddWithValue("$valor", valor);
-                delete.Parameters.AddWithValue("$criadoEm", DateTime.UtcNow.ToString("O"));
-                await delete.ExecuteNonQueryAsync();
+                insert.Parameters.AddWithValue("$romaneioId", romaneioId);
+                insert.Parameters.AddWithValue("$produtor", grupo.Key);
+                insert.Parameters.AddWithValue("$percentual", percentual);
+                insert.Parameters.AddWithValue("$valor", valor);
+                insert.Parameters.AddWithValue("$criadoEm", DateTime.UtcNow.ToString("O"));
+                await insert.ExecuteNonQueryAsync();
             }
 
             await AddCreditoProdutorAsync(connection, transaction, grupo.Key, -valor);
@@ -1419,7 +1419,7 @@ public class RomaneioDatabase
             command.Parameters.AddWithValue("$dataFinal", dataFinal.Value.ToString("yyyy-MM-dd"));
         }
 
-        command.CommandText = $"SELECT {selectSql} {definition.FromSql}{where} {definition.OrderBySql};";
+        command.CommandText = $"SELECT {selectSql} {definition.FromSql}{where} {definition.FilterAndOrderBySql};";
 
         await using var reader = await command.ExecuteReaderAsync();
         while (await reader.ReadAsync())
@@ -1441,7 +1441,7 @@ public class RomaneioDatabase
         string FromSql,
         string DataExpression,
         Dictionary<string, RelatorioColumn> Campos,
-        string OrderBySql);
+        string FilterAndOrderBySql);
 
     private sealed record RelatorioColumn(string Nome, string Rotulo, string Tipo, string Expression);
 
@@ -1640,7 +1640,7 @@ public class RomaneioDatabase
         command.Parameters.AddWithValue("$nome", usuario.Nome.Trim());
         command.Parameters.AddWithValue("$senhaHash", PasswordSecurity.Hash(senha));
         command.Parameters.AddWithValue("$perfil", string.IsNullOrWhiteSpace(usuario.Perfil) ? "Vendedor" : usuario.Perfil!);
-        command.Parameters.AddWithValue("$ativo", usuario.Ativo != false ? 1 : 0);
+        command.Parameters.AddWithValue("$ativo", usuario.Ativo ? 1 : 0);
         command.Parameters.AddWithValue("$criadoEm", DateTime.UtcNow.ToString("O"));
         await command.ExecuteNonQueryAsync();
 
@@ -1793,8 +1793,7 @@ public class RomaneioDatabase
             """;
 
         AddRomaneioParameters(command, romaneio);
-        var insertedId = await command.ExecuteScalarAsync();
-        return Convert.ToInt32(insertedId);
+        return Convert.ToInt32(await command.ExecuteScalarAsync());
     }
 
     public async Task UpdateRomaneioAsync(Romaneio romaneio)
@@ -1973,8 +1972,7 @@ public class RomaneioDatabase
         await using var command = connection.CreateCommand();
         command.CommandText = "SELECT COUNT(1) FROM Usuarios WHERE LOWER(Usuario) = LOWER($usuario);";
         command.Parameters.AddWithValue("$usuario", usuario.Trim());
-        var result = await command.ExecuteScalarAsync();
-        return Convert.ToInt32(result) > 0;
+        return Convert.ToInt32(await command.ExecuteScalarAsync()) > 0;
     }
 
     private static async Task<bool> NomeExistsAsync(SqliteConnection connection, string tableName, string nome)
@@ -1982,8 +1980,7 @@ public class RomaneioDatabase
         await using var command = connection.CreateCommand();
         command.CommandText = $"SELECT COUNT(1) FROM {tableName} WHERE LOWER(Nome) = LOWER($nome);";
         command.Parameters.AddWithValue("$nome", nome.Trim());
-        var result = await command.ExecuteScalarAsync();
-        return Convert.ToInt32(result) > 0;
+        return Convert.ToInt32(await command.ExecuteScalarAsync()) > 0;
     }
 
     private static async Task<bool> PlacaExistsAsync(SqliteConnection connection, string placa)
@@ -1991,8 +1988,7 @@ public class RomaneioDatabase
         await using var command = connection.CreateCommand();
         command.CommandText = "SELECT COUNT(1) FROM Veiculos WHERE LOWER(Placa) = LOWER($placa);";
         command.Parameters.AddWithValue("$placa", placa.Trim());
-        var result = await command.ExecuteScalarAsync();
-        return Convert.ToInt32(result) > 0;
+        return Convert.ToInt32(await command.ExecuteScalarAsync()) > 0;
     }
 
     private static void AddPessoaParameters(

@@ -80,8 +80,7 @@ SELECT last_insert_rowid();
 
                 // The provider returns a 64-bit id; Convert.ToInt32 throws OverflowException once
                 // ids pass int.MaxValue.
-                var result = await command.ExecuteScalarAsync();
-                return Convert.ToInt32(result);
+                return Convert.ToInt32(await command.ExecuteScalarAsync());
         }
 
         /// <summary>
@@ -130,8 +129,7 @@ SELECT LAST_INSERT_ID();
                 command.Parameters.AddWithValue("@bancoLocal", metadata.BancoLocal);
                 command.Parameters.AddWithValue("@payloadJson", payloadJson);
 
-                var result = await command.ExecuteScalarAsync();
-                return Convert.ToInt32(result);
+                return Convert.ToInt32(await command.ExecuteScalarAsync());
         }
 
         private sealed record SyncPayloadMetadata(string Maquina, string Usuario, string BancoLocal)

@@ -94,9 +94,9 @@ public class SyncApiTests
         var response = await client.PostAsync("/api/sync/push", Json(payload));
         var text = await response.Content.ReadAsStringAsync();
         Assert.Equal(HttpStatusCode.OK, response.StatusCode);
-        var id = Regex.Match(text, @"\d+");
-        Assert.True(id.Success, text);
-        return int.Parse(id.Value);
+        var idMatch = Regex.Match(text, @"\d+");
+        Assert.True(idMatch.Success, text);
+        return int.Parse(idMatch.Value);
     }
 
     private static StringContent Json(string payload) => new(payload, Encoding.UTF8, "application/json");

@@ -7,7 +7,7 @@ namespace SistemaRomaneio.Pages.FluxoCaixa;
 
 public class IndexModel : PageModel
 {
-    private readonly RomaneioDatabase database;
+    private readonly RomaneioDatabase _database;
     private static readonly string[] AbasPermitidas = new[]
     {
         "Recebimentos",
@@ -19,7 +19,7 @@ public class IndexModel : PageModel
 
     public IndexModel(RomaneioDatabase database)
     {
-        this.database = database;
+        _database = database;
         Input = new FluxoCaixaLancamento();
         Aba = "Recebimentos";
         Dashboard = new List<FluxoCaixaDashboardItem>();
@@ -57,7 +57,7 @@ public class IndexModel : PageModel
             return Page();
         }
 
-        await database.AddFluxoCaixaLancamentoAsync(Input);
+        await _database.AddFluxoCaixaLancamentoAsync(Input);
 
         // Any type not named here, null included, sends the user to Recebimentos.
         var destino = Input.Tipo switch
@@ -72,8 +72,8 @@ public class IndexModel : PageModel
 
     private async Task LoadAsync()
     {
-        Dashboard = await database.GetFluxoCaixaDashboardAsync();
-        Lancamentos = await database.GetFluxoCaixaLancamentosAsync(Aba);
+        Dashboard = await _database.GetFluxoCaixaDashboardAsync();
+        Lancamentos = await _database.GetFluxoCaixaLancamentosAsync(Aba);
     }
 
     private static string NormalizeAba(string? aba)

@@ -7,11 +7,11 @@ namespace SistemaRomaneio.Pages.Particular;
 
 public class IndexModel : PageModel
 {
-    private readonly RomaneioDatabase database;
+    private readonly RomaneioDatabase _database;
 
     public IndexModel(RomaneioDatabase database)
     {
-        this.database = database;
+        _database = database;
         Input = NewParticular();
         Particulares = new List<ParticularResumo>();
         Clientes = new List<Cliente>();
@@ -27,7 +27,7 @@ public class IndexModel : PageModel
 
     public static readonly string[] Variedades = { "AGATA", "MARKIES", "ASTERIX", "YACON", "MONALISA", "PANDA", "CAMILA" };
     public static readonly string[] Classificacoes = { "ESPECIAL", "PRIMEIRA X", "PRIMEIRINHA", "SEGUNDA X", "SEGUNDINHA", "DIVERSA", "FLORAO" };
-    public static readonly string[] Tipos = { "SC-20", "SC-25", "SC-40", "SC-50", "KG", "GRANEL" };
+    public static readonly string[] TiposSacaria = { "SC-20", "SC-25", "SC-40", "SC-50", "KG", "GRANEL" };
 
     public async Task OnGetAsync()
     {
@@ -54,7 +54,7 @@ public class IndexModel : PageModel
             return Page();
         }
 
-        await database.SaveParticularOnlineAsync(Input);
+        await _database.SaveParticularOnlineAsync(Input);
         // Redirecting after the save means a browser refresh reloads the page instead of posting
         // the sale again.
         return RedirectToPage();
@@ -62,10 +62,10 @@ public class IndexModel : PageModel
 
     private async Task LoadAsync()
     {
-        Clientes = await database.GetClientesAsync(onlyActive: true);
-        Produtores = await database.GetProdutoresAsync(onlyActive: true);
-        Motoristas = await database.GetMotoristasAsync(onlyActive: true);
-        Particulares = await database.GetParticularesResumoAsync();
+        Clientes = await _database.GetClientesAsync(onlyActive: true);
+        Produtores = await _database.GetProdutoresAsync(onlyActive: true);
+        Motoristas = await _database.GetMotoristasAsync(onlyActive: true);
+        Particulares = await _database.GetParticularesResumoAsync();
     }
 
     private static ParticularOnline NewParticular()

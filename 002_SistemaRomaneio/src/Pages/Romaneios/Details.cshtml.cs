@@ -67,8 +67,7 @@ namespace SistemaRomaneio.Pages.Romaneios
                 ModelState.AddModelError("NovoStatus", "Selecione um status valido.");
                 // A failed post re-renders the page, so its data is reloaded. An unknown id shows
                 // an empty manifest instead of NotFound.
-                var romaneio = await _database.GetRomaneioAsync(id);
-                Romaneio = romaneio ?? new Romaneio();
+                Romaneio = await _database.GetRomaneioAsync(id) ?? new Romaneio();
                 Produtores = await _database.GetProdutoresAsync(onlyActive: false);
                 NovoItem.RomaneioId = id;
                 NovoItem.Produtor = Romaneio.Produtor;
@@ -102,8 +101,7 @@ namespace SistemaRomaneio.Pages.Romaneios
 
             if (!ModelState.IsValid)
             {
-                var romaneio = await _database.GetRomaneioAsync(id);
-                Romaneio = romaneio ?? new Romaneio();
+                Romaneio = await _database.GetRomaneioAsync(id) ?? new Romaneio();
                 return Page();
             }
 

@@ -262,7 +262,8 @@ namespace SistemaRomaneio.Pages.Romaneios
                 </thead>
                 <tbody>
 ");
-                    // Each row shows the stored per-item totals; nothing is recomputed here.
+                    // Each row shows the item's own totals, PesoTotalKg and ValorTotal; nothing is
+                    // recomputed here.
                     foreach (var item in Model.Romaneio.Itens)
                     {
             WriteLiteral("                    <tr>\n                        <td>");
@@ -299,8 +300,8 @@ namespace SistemaRomaneio.Pages.Romaneios
             WriteLiteral("                </tbody>\n            </table>\n        </div>\n");
     }
             WriteLiteral("</section>\n\n");
-    // Adds the client validation scripts to the layout's Scripts section. Without them, the
-    // data-val rules on the inputs are not enforced in the browser.
+    // Renders _ValidationScriptsPartial into the layout's Scripts section. The forms are
+    // validated on the server, so the partial adds no client-side scripts.
     DefineSection("Scripts", async() => {
         WriteLiteral("\n    ");
 Write(await Html.PartialAsync("_ValidationScriptsPartial"));

@@ -66,17 +66,17 @@ namespace SistemaRomaneio.Pages.Usuarios
                 Ativo = true
             }, Input.Senha);
 
-            // Item1 false means the account was refused. Item2 then explains why under the login
-            // field.
-            if (!resultado.Item1)
+            // Success false means the account was refused. Message then explains why under the
+            // login field.
+            if (!resultado.Success)
             {
-                ModelState.AddModelError("Input.Usuario", resultado.Item2);
+                ModelState.AddModelError("Input.Usuario", resultado.Message);
                 Vendedores = await _database.GetVendedoresUsuariosAsync();
                 return Page();
             }
 
             // TempData keeps the message across the redirect that follows.
-            Mensagem = resultado.Item2;
+            Mensagem = resultado.Message;
 
             // LocalRedirect throws on a non-local address, so checking IsLocalUrl first lets such
             // a ReturnUrl fall back to this page instead.
