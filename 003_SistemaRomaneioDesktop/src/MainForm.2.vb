@@ -1,6 +1,4 @@
 Imports System.Globalization
-Imports SistemaRomaneioDesktop.Data
-Imports SistemaRomaneioDesktop.Services
 
 Partial Public Class MainForm
     Inherits Form

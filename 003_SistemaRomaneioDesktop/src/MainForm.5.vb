@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports SistemaRomaneioDesktop.SqliteDatabase
 
 Partial Public Class MainForm
     Inherits Form
@@ -134,7 +133,7 @@ Partial Public Class MainForm
                name.IndexOf("saco", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
                name.IndexOf("bag", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
                name.IndexOf("media", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
-               name.IndexOf("mÃ©dia", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+               name.IndexOf("média", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
                name.IndexOf("restante", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
                name.IndexOf("estimativa", StringComparison.OrdinalIgnoreCase) >= 0
     End Function

@@ -1,10 +1,6 @@
 Partial Public Class MainForm
     Inherits Form
 
-#Region "Estado"
-
-#End Region
-
     Private Sub DeleteProdutoRecebidoClick(sender As Object, e As EventArgs)
         Dim id = SelectedId(_gridProdutoRecebido)
         If id <= 0 Then
