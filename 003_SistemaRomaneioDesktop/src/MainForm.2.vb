@@ -85,31 +85,31 @@ Partial Public Class MainForm
         tab.Controls.Add(layout)
 
         Dim form As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .AutoScroll = True, .WrapContents = True, .Padding = New Padding(8)}
-        Dim NameBox = Txt(220, "")
+        Dim NomeBox = Txt(220, "")
         Dim CpfCnpjBox = Txt(150, "")
         AddHandler CpfCnpjBox.Leave, AddressOf DocumentoLeave
         Dim TelefoneBox = Txt(130, "")
         AddHandler TelefoneBox.Leave, AddressOf TelefoneLeave
         Dim CepBox = Txt(120, "")
         AddHandler CepBox.Leave, AddressOf CepLeave
-        Dim OptionCombo = CityCombo(170)
+        Dim CidadeCombo = CityCombo(170)
         ' Both numeric boxes are created on every person tab because CadastroPessoaHandler always saves them.
         ' On tabs that don't show them, they are still passed with their starting values.
-        Dim ValueUpDown = Money()
-        Dim OtherValueUpDown = NumberBox()
+        Dim CreditoUpDown = Money()
+        Dim FundoRuralUpDown = NumberBox()
         Dim ObservacoesBox = Txt(200, "")
-        AddField(form, "Nome", NameBox, Nothing)
+        AddField(form, "Nome", NomeBox, Nothing)
         AddField(form, "Documento", CpfCnpjBox, Nothing)
         AddField(form, "Telefone", TelefoneBox, Nothing)
         AddField(form, "CEP", CepBox, Nothing)
-        AddField(form, "Cidade", OptionCombo, Nothing)
-        If tableName = "Produtores" Then AddField(form, "Credito (R$)", ValueUpDown, Nothing)
-        If tableName = "Produtores" Then AddField(form, "Fundo rural (%)", OtherValueUpDown, Nothing)
+        AddField(form, "Cidade", CidadeCombo, Nothing)
+        If tableName = "Produtores" Then AddField(form, "Credito (R$)", CreditoUpDown, Nothing)
+        If tableName = "Produtores" Then AddField(form, "Fundo rural (%)", FundoRuralUpDown, Nothing)
         AddField(form, "Obs.", ObservacoesBox, Nothing)
         Dim save = Btn("Salvar")
         ' The handler holds this call's local controls, so each person tab saves its own inputs
         ' and grid.
-        Dim pessoaHandler As New CadastroPessoaHandler With {.Tipo = tableName, .NameBox = NameBox, .CpfCnpjBox = CpfCnpjBox, .TelefoneBox = TelefoneBox, .CepBox = CepBox, .OptionCombo = OptionCombo, .ValueUpDown = ValueUpDown, .OtherValueUpDown = OtherValueUpDown, .ObservacoesBox = ObservacoesBox, .PessoasGrid = grid, .Owner = Me}
+        Dim pessoaHandler As New CadastroPessoaHandler With {.Tipo = tableName, .NomeBox = NomeBox, .CpfCnpjBox = CpfCnpjBox, .TelefoneBox = TelefoneBox, .CepBox = CepBox, .CidadeCombo = CidadeCombo, .CreditoUpDown = CreditoUpDown, .FundoRuralUpDown = FundoRuralUpDown, .ObservacoesBox = ObservacoesBox, .PessoasGrid = grid, .Owner = Me}
         AddHandler save.Click, AddressOf pessoaHandler.OnSaveClick
         Dim delete = Btn("Excluir cadastro")
         delete.BackColor = Color.Firebrick
@@ -174,14 +174,14 @@ Partial Public Class MainForm
 
         Dim form As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .AutoScroll = True, .WrapContents = True, .Padding = New Padding(8)}
         Dim ProdutoBox = Txt(220, "")
-        Dim ValorUpDown = NumberBox()
+        Dim QuantidadeEstoqueUpDown = NumberBox()
         Dim ObservacoesBox = Txt(220, "")
         AddField(form, "Produto/sacaria", ProdutoBox, Nothing)
-        AddField(form, "Qtd. estoque", ValorUpDown, Nothing)
+        AddField(form, "Qtd. estoque", QuantidadeEstoqueUpDown, Nothing)
         AddField(form, "Obs.", ObservacoesBox, Nothing)
         Dim save = Btn("Salvar")
         ' The box labelled "Qtd. estoque" is passed as a Decimal, straight from Value.
-        Dim produtoState As New ProductFormState With {.ProdutoBox = ProdutoBox, .ValorUpDown = ValorUpDown, .ObservacoesBox = ObservacoesBox, .Owner = Me}
+        Dim produtoState As New ProductFormState With {.ProdutoBox = ProdutoBox, .QuantidadeEstoqueUpDown = QuantidadeEstoqueUpDown, .ObservacoesBox = ObservacoesBox, .Owner = Me}
         AddHandler save.Click, AddressOf produtoState.OnSaveClick
         Dim delete = Btn("Excluir cadastro")
         delete.BackColor = Color.Firebrick
@@ -212,9 +212,7 @@ Partial Public Class MainForm
         AddHandler TelefoneBox.Leave, AddressOf TelefoneLeave
         Dim CepBox = Txt(120, "")
         AddHandler CepBox.Leave, AddressOf CepLeave
-        ' This is built by CityCombo and labelled "Cidade", and its text is passed as the city
-        ' value.
-        Dim UfCombo = CityCombo(170)
+        Dim CidadeCombo = CityCombo(170)
         Dim ObservacoesBox = Txt(220, "")
         AddCompactFlowField(form, "Nome", NomeBox)
         AddCompactFlowField(form, "CPF/CNPJ", CpfCnpjBox)
@@ -222,11 +220,11 @@ Partial Public Class MainForm
         AddCompactFlowField(form, "Categoria", CategoriaCombo)
         AddCompactFlowField(form, "Telefone", TelefoneBox)
         AddCompactFlowField(form, "CEP", CepBox)
-        AddCompactFlowField(form, "Cidade", UfCombo)
+        AddCompactFlowField(form, "Cidade", CidadeCombo)
         AddCompactFlowField(form, "Obs.", ObservacoesBox)
         Dim save = Btn("Salvar")
-        ' Every text field is trimmed except the category, which comes from the fixed list.
-        Dim motoristaState As New DriverFormState With {.NomeBox = NomeBox, .CpfCnpjBox = CpfCnpjBox, .CnhBox = CnhBox, .CategoriaCombo = CategoriaCombo, .TelefoneBox = TelefoneBox, .CepBox = CepBox, .UfCombo = UfCombo, .ObservacoesBox = ObservacoesBox, .Owner = Me}
+        ' AddMotorista trims every text field, the category included.
+        Dim motoristaState As New DriverFormState With {.NomeBox = NomeBox, .CpfCnpjBox = CpfCnpjBox, .CnhBox = CnhBox, .CategoriaCombo = CategoriaCombo, .TelefoneBox = TelefoneBox, .CepBox = CepBox, .CidadeCombo = CidadeCombo, .ObservacoesBox = ObservacoesBox, .Owner = Me}
         AddHandler save.Click, AddressOf motoristaState.OnSaveClick
         Dim delete = Btn("Excluir cadastro")
         delete.BackColor = Color.Firebrick
@@ -251,31 +249,29 @@ Partial Public Class MainForm
 
         Dim form As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .AutoScroll = True, .WrapContents = True, .Padding = New Padding(8)}
         Dim PlacaBox = Txt(120, "")
-        Dim MarcaBox = Txt(220, "")
         Dim ModeloBox = Txt(220, "")
-        Dim ProprietarioCpfCnpjBox = Txt(150, "")
-        AddHandler ProprietarioCpfCnpjBox.Leave, AddressOf DocumentoLeave
+        Dim FreteiroNomeBox = Txt(220, "")
+        Dim FreteiroCpfCnpjBox = Txt(150, "")
+        AddHandler FreteiroCpfCnpjBox.Leave, AddressOf DocumentoLeave
         Dim TelefoneBox = Txt(130, "")
         AddHandler TelefoneBox.Leave, AddressOf TelefoneLeave
-        ' This combo is built by CityCombo and holds the carrier's city.
-        Dim TipoCombo = CityCombo(220)
-        Dim AnoBox = Txt(180, "")
-        Dim CorBox = Txt(180, "")
+        Dim FreteiroCidadeCombo = CityCombo(220)
+        Dim FreteiroPixBox = Txt(180, "")
+        Dim FreteiroBancoBox = Txt(180, "")
         Dim ObservacoesBox = Txt(220, "")
-        ' The variable names don't follow the labels. MarcaBox holds Modelo, ModeloBox holds
-        ' Freteiro, AnoBox holds PIX and CorBox holds Banco. The Save call below passes them by
-        ' position, so that order must be kept.
+        ' VehicleFormState.Save passes the boxes to AddVeiculo by position, so that order must be
+        ' kept.
         AddField(form, "Placa", PlacaBox, Nothing)
-        AddField(form, "Modelo", MarcaBox, Nothing)
-        AddField(form, "Freteiro", ModeloBox, Nothing)
-        AddField(form, "CPF/CNPJ freteiro", ProprietarioCpfCnpjBox, Nothing)
+        AddField(form, "Modelo", ModeloBox, Nothing)
+        AddField(form, "Freteiro", FreteiroNomeBox, Nothing)
+        AddField(form, "CPF/CNPJ freteiro", FreteiroCpfCnpjBox, Nothing)
         AddField(form, "Telefone freteiro", TelefoneBox, Nothing)
-        AddField(form, "Cidade freteiro", TipoCombo, Nothing)
-        AddField(form, "PIX freteiro", AnoBox, Nothing)
-        AddField(form, "Banco freteiro", CorBox, Nothing)
+        AddField(form, "Cidade freteiro", FreteiroCidadeCombo, Nothing)
+        AddField(form, "PIX freteiro", FreteiroPixBox, Nothing)
+        AddField(form, "Banco freteiro", FreteiroBancoBox, Nothing)
         AddField(form, "Obs.", ObservacoesBox, Nothing)
         Dim save = Btn("Salvar")
-        Dim veiculoState As New VehicleFormState With {.PlacaBox = PlacaBox, .MarcaBox = MarcaBox, .ModeloBox = ModeloBox, .ProprietarioCpfCnpjBox = ProprietarioCpfCnpjBox, .TelefoneBox = TelefoneBox, .TipoCombo = TipoCombo, .AnoBox = AnoBox, .CorBox = CorBox, .ObservacoesBox = ObservacoesBox, .Owner = Me}
+        Dim veiculoState As New VehicleFormState With {.PlacaBox = PlacaBox, .ModeloBox = ModeloBox, .FreteiroNomeBox = FreteiroNomeBox, .FreteiroCpfCnpjBox = FreteiroCpfCnpjBox, .TelefoneBox = TelefoneBox, .FreteiroCidadeCombo = FreteiroCidadeCombo, .FreteiroPixBox = FreteiroPixBox, .FreteiroBancoBox = FreteiroBancoBox, .ObservacoesBox = ObservacoesBox, .Owner = Me}
         AddHandler save.Click, AddressOf veiculoState.OnSaveClick
         Dim delete = Btn("Excluir cadastro")
         delete.BackColor = Color.Firebrick

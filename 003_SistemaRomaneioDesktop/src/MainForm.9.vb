@@ -24,14 +24,14 @@ Partial Public Class MainForm
     Friend Delegate Sub VoidHandler()
 
     Friend NotInheritable Class CadastroPessoaHandler
-        Public NameBox As TextBox
+        Public NomeBox As TextBox
         Public Tipo As String
         Public CpfCnpjBox As TextBox
         Public TelefoneBox As TextBox
         Public CepBox As TextBox
-        Public OptionCombo As ComboBox
-        Public ValueUpDown As NumericUpDown
-        Public OtherValueUpDown As NumericUpDown
+        Public CidadeCombo As ComboBox
+        Public CreditoUpDown As NumericUpDown
+        Public FundoRuralUpDown As NumericUpDown
         Public ObservacoesBox As TextBox
         Public PessoasGrid As DataGridView
         Public Owner As MainForm
@@ -41,29 +41,29 @@ Partial Public Class MainForm
         End Sub
 
         Friend Sub Save()
-            If String.IsNullOrWhiteSpace(NameBox.Text) Then
+            If String.IsNullOrWhiteSpace(NomeBox.Text) Then
                 MessageBox.Show("Informe o nome.")
                 Return
             End If
             Try
                 ' Input fields are cleared only when AddPessoa returns; on an exception the Return
                 ' below keeps the typed data for correction.
-                Owner._db.AddPessoa(Tipo, NameBox.Text, MainForm.FormatCpfCnpj(CpfCnpjBox.Text), MainForm.FormatTelefone(TelefoneBox.Text), MainForm.FormatCep(CepBox.Text), OptionCombo.Text, ValueUpDown.Value, OtherValueUpDown.Value, ObservacoesBox.Text)
+                Owner._db.AddPessoa(Tipo, NomeBox.Text, MainForm.FormatCpfCnpj(CpfCnpjBox.Text), MainForm.FormatTelefone(TelefoneBox.Text), MainForm.FormatCep(CepBox.Text), CidadeCombo.Text, CreditoUpDown.Value, FundoRuralUpDown.Value, ObservacoesBox.Text)
             Catch ex As Exception
                 MessageBox.Show(String.Format("Erro ao salvar cadastro: {0}", ex.Message), "Cadastro", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return
             End Try
-            NameBox.Clear()
+            NomeBox.Clear()
             CpfCnpjBox.Clear()
             TelefoneBox.Clear()
             CepBox.Clear()
-            OptionCombo.Text = ""
+            CidadeCombo.Text = ""
             ObservacoesBox.Clear()
-            ValueUpDown.Value = 0D
-            OtherValueUpDown.Value = 0D
+            CreditoUpDown.Value = 0D
+            FundoRuralUpDown.Value = 0D
             Owner.RefreshAll()
             ' Runs after RefreshAll, so it works on the reloaded grid.
-            MainForm.PrepareForNewCadastro(PessoasGrid, NameBox)
+            MainForm.PrepareForNewCadastro(PessoasGrid, NomeBox)
         End Sub
 
         Friend Sub OnDeleteClick(sender As Object, e As EventArgs)
@@ -115,7 +115,7 @@ Partial Public Class MainForm
 
     Friend NotInheritable Class ProductFormState
         Public ProdutoBox As TextBox
-        Public ValorUpDown As NumericUpDown
+        Public QuantidadeEstoqueUpDown As NumericUpDown
         Public ObservacoesBox As TextBox
         Public Owner As MainForm
 
@@ -129,13 +129,13 @@ Partial Public Class MainForm
                 Return
             End If
             Try
-                Owner._db.AddProduto(ProdutoBox.Text, ValorUpDown.Value, ObservacoesBox.Text)
+                Owner._db.AddProduto(ProdutoBox.Text, QuantidadeEstoqueUpDown.Value, ObservacoesBox.Text)
             Catch ex As Exception
                 MessageBox.Show(String.Format("Erro ao salvar produto: {0}", ex.Message), "Produto", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return
             End Try
             ProdutoBox.Clear()
-            ValorUpDown.Value = 0D
+            QuantidadeEstoqueUpDown.Value = 0D
             ObservacoesBox.Clear()
             Owner.RefreshAll()
             MainForm.PrepareForNewCadastro(Owner._gridProdutos, ProdutoBox)
@@ -149,7 +149,7 @@ Partial Public Class MainForm
         Public CategoriaCombo As ComboBox
         Public TelefoneBox As TextBox
         Public CepBox As TextBox
-        Public UfCombo As ComboBox
+        Public CidadeCombo As ComboBox
         Public ObservacoesBox As TextBox
         Public Owner As MainForm
 
@@ -162,7 +162,7 @@ Partial Public Class MainForm
                 MessageBox.Show("Informe o nome do motorista.")
                 Return
             End If
-            Owner._db.AddMotorista(NomeBox.Text, MainForm.FormatCpfCnpj(CpfCnpjBox.Text), CnhBox.Text, CategoriaCombo.Text, MainForm.FormatTelefone(TelefoneBox.Text), MainForm.FormatCep(CepBox.Text), UfCombo.Text, ObservacoesBox.Text)
+            Owner._db.AddMotorista(NomeBox.Text, MainForm.FormatCpfCnpj(CpfCnpjBox.Text), CnhBox.Text, CategoriaCombo.Text, MainForm.FormatTelefone(TelefoneBox.Text), MainForm.FormatCep(CepBox.Text), CidadeCombo.Text, ObservacoesBox.Text)
             NomeBox.Clear()
             CpfCnpjBox.Clear()
             CnhBox.Clear()
@@ -171,7 +171,7 @@ Partial Public Class MainForm
             CategoriaCombo.SelectedIndex = 0
             TelefoneBox.Clear()
             CepBox.Clear()
-            UfCombo.Text = ""
+            CidadeCombo.Text = ""
             ObservacoesBox.Clear()
             Owner.RefreshAll()
             MainForm.PrepareForNewCadastro(Owner._gridMotoristas, NomeBox)
@@ -180,13 +180,13 @@ Partial Public Class MainForm
 
     Friend NotInheritable Class VehicleFormState
         Public PlacaBox As TextBox
-        Public MarcaBox As TextBox
         Public ModeloBox As TextBox
-        Public ProprietarioCpfCnpjBox As TextBox
+        Public FreteiroNomeBox As TextBox
+        Public FreteiroCpfCnpjBox As TextBox
         Public TelefoneBox As TextBox
-        Public TipoCombo As ComboBox
-        Public AnoBox As TextBox
-        Public CorBox As TextBox
+        Public FreteiroCidadeCombo As ComboBox
+        Public FreteiroPixBox As TextBox
+        Public FreteiroBancoBox As TextBox
         Public ObservacoesBox As TextBox
         Public Owner As MainForm
 
@@ -199,15 +199,15 @@ Partial Public Class MainForm
                 MessageBox.Show("Informe a placa do veiculo.")
                 Return
             End If
-            Owner._db.AddVeiculo(PlacaBox.Text, MarcaBox.Text, ModeloBox.Text, MainForm.FormatCpfCnpj(ProprietarioCpfCnpjBox.Text), MainForm.FormatTelefone(TelefoneBox.Text), TipoCombo.Text, AnoBox.Text, CorBox.Text, ObservacoesBox.Text)
+            Owner._db.AddVeiculo(PlacaBox.Text, ModeloBox.Text, FreteiroNomeBox.Text, MainForm.FormatCpfCnpj(FreteiroCpfCnpjBox.Text), MainForm.FormatTelefone(TelefoneBox.Text), FreteiroCidadeCombo.Text, FreteiroPixBox.Text, FreteiroBancoBox.Text, ObservacoesBox.Text)
             PlacaBox.Clear()
-            MarcaBox.Clear()
             ModeloBox.Clear()
-            ProprietarioCpfCnpjBox.Clear()
+            FreteiroNomeBox.Clear()
+            FreteiroCpfCnpjBox.Clear()
             TelefoneBox.Clear()
-            TipoCombo.Text = ""
-            AnoBox.Clear()
-            CorBox.Clear()
+            FreteiroCidadeCombo.Text = ""
+            FreteiroPixBox.Clear()
+            FreteiroBancoBox.Clear()
             ObservacoesBox.Clear()
             Owner.RefreshAll()
             MainForm.PrepareForNewCadastro(Owner._gridVeiculos, PlacaBox)
