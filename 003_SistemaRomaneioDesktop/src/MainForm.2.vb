@@ -31,12 +31,12 @@ Partial Public Class MainForm
         _recebValorSacaProdutor = Money()
         ' These handlers are wired before the fields are added to the panel, so they are in place
         ' before the user can touch the controls.
-        AddHandler _recebTipoUnidade.SelectedIndexChanged, Sub() OnPesoProdutoRecebidoChanged()
+        AddHandler _recebTipoUnidade.SelectedIndexChanged, Sub() OnRecebTipoUnidadeChanged()
         ' The producer combo refreshes the stock label both when text is typed and when an item is
         ' picked from the list. Either path alone would miss the other.
-        AddHandler _recebProdutor.TextChanged, Sub() OnEstoqueInputChanged()
-        AddHandler _recebProdutor.SelectedIndexChanged, Sub() OnEstoqueSelectionChanged()
-        AddHandler _recebLote.TextChanged, Sub() OnEstoqueValueChanged()
+        AddHandler _recebProdutor.TextChanged, Sub() OnRecebProdutorTextChanged()
+        AddHandler _recebProdutor.SelectedIndexChanged, Sub() OnRecebProdutorSelected()
+        AddHandler _recebLote.TextChanged, Sub() OnRecebLoteChanged()
         AddField(form, "DATA", _recebData, Nothing)
         AddField(form, "PRODUTOR", _recebProdutor, Sub() SelectCadastroTab("Produtores"))
         AddField(form, "LOTE", _recebLote, Nothing)
@@ -360,7 +360,7 @@ Partial Public Class MainForm
         AddField(form, "Obs.", _prestObs, Nothing)
         ' The name list depends on the chosen type, so this is refreshed whenever the type
         ' changes.
-        AddHandler _prestTipo.SelectedIndexChanged, Sub() OnPrestacaoNamesChanged()
+        AddHandler _prestTipo.SelectedIndexChanged, Sub() OnPrestacaoTipoChanged()
         Dim saveRetirada = Btn("Salvar retirada")
         AddHandler saveRetirada.Click, AddressOf SaveRetiradaClick
         ' This tab has only a save action; nothing here deletes a withdrawal.

@@ -142,7 +142,7 @@ Partial Public Class MainForm
         AddField(filters, "Produtor", _contaProdutorFiltro, Sub() SelectCadastroTab("Produtores"))
         AddField(filters, "Safra", _contaSafraFiltro)
         Dim loadButton = Btn("Atualizar")
-        AddHandler loadButton.Click, AddressOf OnContaProdutorChanged
+        AddHandler loadButton.Click, AddressOf OnAtualizarContaProdutorClick
         filters.Controls.Add(loadButton)
         Dim reportButton = Btn("Gerar relatorio")
         AddHandler reportButton.Click, AddressOf ShowContaCorrenteReport
@@ -252,27 +252,27 @@ Partial Public Class MainForm
         header.Controls.Add(_partTotalLabel, 5, 0)
 
         ' Each header field has its own change handler.
-        AddHandler _partData.ValueChanged, AddressOf OnParticularEntryChanged1
+        AddHandler _partData.ValueChanged, AddressOf OnParticularDataChanged
         ' SelectionChangeCommitted covers picks from the list, Leave covers a name typed and then
         ' left, and TextChanged fires on every edit.
         AddHandler _partCliente.SelectionChangeCommitted, AddressOf OnParticularClienteSelected
-        AddHandler _partCliente.Leave, AddressOf OnParticularClienteCadastroChanged
-        AddHandler _partCliente.TextChanged, AddressOf OnParticularEntryChanged2
-        AddHandler _partClienteCidade.TextChanged, AddressOf OnParticularEntryChanged3
-        AddHandler _partClienteUf.TextChanged, AddressOf OnParticularEntryChanged4
+        AddHandler _partCliente.Leave, AddressOf OnParticularClienteLeave
+        AddHandler _partCliente.TextChanged, AddressOf OnParticularClienteTextChanged
+        AddHandler _partClienteCidade.TextChanged, AddressOf OnParticularClienteCidadeChanged
+        AddHandler _partClienteUf.TextChanged, AddressOf OnParticularClienteUfChanged
         AddHandler _partMotorista.SelectionChangeCommitted, AddressOf OnParticularMotoristaSelected
-        AddHandler _partMotorista.Leave, AddressOf OnParticularMotoristaCadastroChanged
-        AddHandler _partMotorista.TextChanged, AddressOf OnParticularEntryChanged5
-        AddHandler _partMotoristaCpf.TextChanged, AddressOf OnParticularEntryChanged6
-        AddHandler _partPlaca.TextChanged, AddressOf OnParticularEntryChanged7
-        AddHandler _partMotoristaCidade.TextChanged, AddressOf OnParticularEntryChanged8
-        AddHandler _partMotoristaUf.TextChanged, AddressOf OnParticularEntryChanged9
-        AddHandler _partTransportadora.TextChanged, AddressOf OnParticularEntryChanged10
-        AddHandler _partPedidoNota.TextChanged, AddressOf OnParticularEntryChanged11
-        AddHandler _partFrete.ValueChanged, AddressOf OnParticularEntryChanged12
-        AddHandler _partNotaFiscal.ValueChanged, AddressOf OnParticularEntryChanged13
-        AddHandler _partFundoRuralFlag.TextChanged, AddressOf OnParticularEntryChanged14
-        AddHandler _partBatataPostaFlag.TextChanged, AddressOf OnParticularEntryChanged15
+        AddHandler _partMotorista.Leave, AddressOf OnParticularMotoristaLeave
+        AddHandler _partMotorista.TextChanged, AddressOf OnParticularMotoristaTextChanged
+        AddHandler _partMotoristaCpf.TextChanged, AddressOf OnParticularMotoristaCpfChanged
+        AddHandler _partPlaca.TextChanged, AddressOf OnParticularPlacaChanged
+        AddHandler _partMotoristaCidade.TextChanged, AddressOf OnParticularMotoristaCidadeChanged
+        AddHandler _partMotoristaUf.TextChanged, AddressOf OnParticularMotoristaUfChanged
+        AddHandler _partTransportadora.TextChanged, AddressOf OnParticularTransportadoraChanged
+        AddHandler _partPedidoNota.TextChanged, AddressOf OnParticularPedidoNotaChanged
+        AddHandler _partFrete.ValueChanged, AddressOf OnParticularFreteChanged
+        AddHandler _partNotaFiscal.ValueChanged, AddressOf OnParticularNotaFiscalChanged
+        AddHandler _partFundoRuralFlag.TextChanged, AddressOf OnParticularFundoRuralChanged
+        AddHandler _partBatataPostaFlag.TextChanged, AddressOf OnParticularBatataPostaChanged
 
         Dim itemsPanel As New FlowLayoutPanel() With {
             .Dock = DockStyle.Fill,
@@ -303,10 +303,10 @@ Partial Public Class MainForm
         AddParticularItemField(itemsPanel, "Quantidade", _partItemQuantidade)
         AddParticularItemField(itemsPanel, "Valor unitario", _partItemValorUnitario)
         AddParticularItemField(itemsPanel, "Total (R$)", _partItemTotal)
-        AddHandler _partItemTipo.TextChanged, AddressOf OnParticularItemPesoChanged
+        AddHandler _partItemTipo.TextChanged, AddressOf OnParticularItemTipoChanged
         ' Quantity and unit value each have their own handler to recompute the item total.
-        AddHandler _partItemQuantidade.ValueChanged, AddressOf OnParticularItemTotalChanged
-        AddHandler _partItemValorUnitario.ValueChanged, AddressOf OnParticularItemTotalRecalculated
+        AddHandler _partItemQuantidade.ValueChanged, AddressOf OnParticularItemQuantidadeChanged
+        AddHandler _partItemValorUnitario.ValueChanged, AddressOf OnParticularItemValorUnitarioChanged
         ' Tipo's TextChanged only fires on a later change, so the weight is derived once here for
         ' the initial Tipo. This may replace the 50 set above.
         RefreshParticularItemPeso()
@@ -352,7 +352,7 @@ Partial Public Class MainForm
         AddHandler _gridPartItens.SelectionChanged, AddressOf ParticularItemSelectionChanged
         ' Double-click is routed to a different handler than SelectionChanged, so the two react
         ' separately.
-        AddHandler _gridPartItens.CellDoubleClick, AddressOf OnParticularItemSelectionChanged
+        AddHandler _gridPartItens.CellDoubleClick, AddressOf OnParticularItemDoubleClick
         ' The resize handler is attached only after the button row and grid are on the panel, and
         ' after ItensPanel and Owner are set on the resizer it calls.
         AddHandler itemsPanel.Resize, AddressOf itensResizer.OnResize

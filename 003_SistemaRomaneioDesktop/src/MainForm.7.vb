@@ -74,9 +74,9 @@ Partial Public Class MainForm
         If String.Equals(status, "Acerto feito", StringComparison.OrdinalIgnoreCase) Then
             ' The id is taken from the clicked row, not the selection, with the same fallback
             ' order as SelectedParticularEmitidoId: ParticularId, then ReferenciaId, then Id.
-            Dim id = SelectedGridIntValueFromRow(row, "ParticularId")
-            If id <= 0 Then id = SelectedGridIntValueFromRow(row, "ReferenciaId")
-            If id <= 0 Then id = SelectedGridIntValueFromRow(row, "Id")
+            Dim id = GetGridInt(row, "ParticularId")
+            If id <= 0 Then id = GetGridInt(row, "ReferenciaId")
+            If id <= 0 Then id = GetGridInt(row, "Id")
             If id > 0 AndAlso MessageBox.Show("Enviar este particular ao Fluxo de Caixa?", "Fluxo de Caixa", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                 Dim payment = PromptPagamentoParticular()
                 If payment Is Nothing Then

@@ -317,7 +317,7 @@ Partial Public Class MainForm
         Return Convert.ToString(row.Cells(columnName).Value)
     End Function
 
-    Private Shared Function SelectedGridIntValueFromRow(row As DataGridViewRow, columnName As String) As Integer
+    Private Shared Function GetGridInt(row As DataGridViewRow, columnName As String) As Integer
         If row Is Nothing OrElse row.DataGridView Is Nothing OrElse Not row.DataGridView.Columns.Contains(columnName) OrElse row.Cells(columnName).Value Is Nothing Then
             Return 0
         End If
@@ -365,19 +365,19 @@ Partial Public Class MainForm
         control.Value = Math.Min(control.Maximum, Math.Max(control.Minimum, value))
     End Sub
 
-    Private Sub OnPesoProdutoRecebidoChanged()
+    Private Sub OnRecebTipoUnidadeChanged()
         AtualizarPesoProdutoRecebido()
     End Sub
 
-    Private Sub OnEstoqueInputChanged()
+    Private Sub OnRecebProdutorTextChanged()
         RefreshEstoqueDisponivel()
     End Sub
 
-    Private Sub OnEstoqueSelectionChanged()
+    Private Sub OnRecebProdutorSelected()
         RefreshEstoqueDisponivel()
     End Sub
 
-    Private Sub OnEstoqueValueChanged()
+    Private Sub OnRecebLoteChanged()
         RefreshEstoqueDisponivel()
     End Sub
 
@@ -443,7 +443,7 @@ Partial Public Class MainForm
         End If
     End Sub
 
-    Private Sub OnPrestacaoNamesChanged()
+    Private Sub OnPrestacaoTipoChanged()
         RefreshPrestacaoNames()
     End Sub
 
@@ -455,7 +455,7 @@ Partial Public Class MainForm
         RefreshContaCorrenteProdutor()
     End Sub
 
-    Private Sub OnContaProdutorChanged()
+    Private Sub OnAtualizarContaProdutorClick()
         RefreshContaCorrenteProdutor()
     End Sub
 
@@ -472,7 +472,7 @@ Partial Public Class MainForm
         Next
     End Sub
 
-    Private Sub OnParticularEntryChanged1()
+    Private Sub OnParticularDataChanged()
         RefreshParticularEntryPreview()
     End Sub
 
@@ -480,19 +480,19 @@ Partial Public Class MainForm
         LoadParticularClienteCadastro()
     End Sub
 
-    Private Sub OnParticularClienteCadastroChanged()
+    Private Sub OnParticularClienteLeave()
         LoadParticularClienteCadastro()
     End Sub
 
-    Private Sub OnParticularEntryChanged2()
+    Private Sub OnParticularClienteTextChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged3()
+    Private Sub OnParticularClienteCidadeChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged4()
+    Private Sub OnParticularClienteUfChanged()
         RefreshParticularEntryPreview()
     End Sub
 
@@ -500,67 +500,67 @@ Partial Public Class MainForm
         LoadParticularMotoristaCadastro()
     End Sub
 
-    Private Sub OnParticularMotoristaCadastroChanged()
+    Private Sub OnParticularMotoristaLeave()
         LoadParticularMotoristaCadastro()
     End Sub
 
-    Private Sub OnParticularEntryChanged5()
+    Private Sub OnParticularMotoristaTextChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged6()
+    Private Sub OnParticularMotoristaCpfChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged7()
+    Private Sub OnParticularPlacaChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged8()
+    Private Sub OnParticularMotoristaCidadeChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged9()
+    Private Sub OnParticularMotoristaUfChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged10()
+    Private Sub OnParticularTransportadoraChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged11()
+    Private Sub OnParticularPedidoNotaChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged12()
+    Private Sub OnParticularFreteChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged13()
+    Private Sub OnParticularNotaFiscalChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged14()
+    Private Sub OnParticularFundoRuralChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularEntryChanged15()
+    Private Sub OnParticularBatataPostaChanged()
         RefreshParticularEntryPreview()
     End Sub
 
-    Private Sub OnParticularItemPesoChanged()
+    Private Sub OnParticularItemTipoChanged()
         RefreshParticularItemPeso()
     End Sub
 
-    Private Sub OnParticularItemTotalChanged()
+    Private Sub OnParticularItemQuantidadeChanged()
         RefreshParticularItemTotal()
     End Sub
 
-    Private Sub OnParticularItemTotalRecalculated()
+    Private Sub OnParticularItemValorUnitarioChanged()
         RefreshParticularItemTotal()
     End Sub
 
-    Private Sub OnParticularItemSelectionChanged()
+    Private Sub OnParticularItemDoubleClick()
         LoadSelectedParticularItemIntoFields()
     End Sub
 
