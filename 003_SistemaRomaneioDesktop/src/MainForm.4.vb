@@ -274,10 +274,9 @@ Partial Public Class MainForm
     Private Sub RefreshCalculoMediaButton()
         ' This returns while the button has not been created.
         If _calcularMediaButton Is Nothing Then Return
-        Dim hasRomaneioFechado = _db.HasRomaneioFechado()
         ' The button is enabled or disabled again on every refresh, according to the database
         ' result.
-        _calcularMediaButton.Enabled = hasRomaneioFechado
+        _calcularMediaButton.Enabled = _db.HasRomaneioFechado()
         _calcularMediaButton.Text = "Calcular media"
     End Sub
 

@@ -304,15 +304,15 @@ Partial Public Class MainForm
         _printRemetente = ""
         Dim particular = _db.GetParticularInfo(romaneioId)
         Using form As New ParticularForm(particular,
-            Function(item) _db.BuildParticularReport(item, _printRemetente),
-            Sub(item, text)
+            Function(info) _db.BuildParticularReport(info, _printRemetente),
+            Sub(info, text)
                 ' The particular is saved and the grids refreshed before the text is kept for
                 ' printing and written to "particular-<Numero>.pdf".
-                _db.SaveParticularInfo(item, True, False)
+                _db.SaveParticularInfo(info, True, False)
                 RefreshAll()
                 _printText = text
                 _reportText.Text = text
-                SaveTextAsPdf("Particular", text, $"particular-{item.Numero}.pdf")
+                SaveTextAsPdf("Particular", text, $"particular-{info.Numero}.pdf")
             End Sub)
             form.ShowDialog(Me)
         End Using

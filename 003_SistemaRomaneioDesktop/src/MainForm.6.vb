@@ -75,21 +75,21 @@ Partial Public Class MainForm
             MessageBox.Show("Informe descricao e valor.")
             Return
         End If
-        Dim acertoParticularPago = _partOpenedFromAcerto AndAlso _particularRomaneioId > 0
+        Dim acertoParticularAberto = _partOpenedFromAcerto AndAlso _particularRomaneioId > 0
         ' Recebimento maps to Entrada and Credito maps to Credito. Everything else, including
         ' Acerto and a blank type, is stored as Saida.
         Dim movimento = If(String.Equals(_fluxoTipo.Text, "Recebimento", StringComparison.OrdinalIgnoreCase), "Entrada", If(String.Equals(_fluxoTipo.Text, "Credito", StringComparison.OrdinalIgnoreCase), "Credito", "Saida"))
-        ' An open private-freight settlement takes precedence over the type and is always stored
+        ' An open private-sale settlement takes precedence over the type and is always stored
         ' as an incoming receivable.
-        If acertoParticularPago Then
+        If acertoParticularAberto Then
             movimento = "Entrada"
             categoria = "Conta a receber"
         ElseIf String.Equals(_fluxoTipo.Text, "Acerto", StringComparison.OrdinalIgnoreCase) Then
             categoria = "Acerto financeiro"
         End If
-        Dim pagoPorPonteSelecionado = False
+        Dim pagoPeloClienteSelecionado = False
         ' A cancelled payment prompt aborts the whole save, and nothing is written. When the
-        ' client paid, or pagoPorPonteSelecionado is set, the stored value and the value fields
+        ' client paid, or pagoPeloClienteSelecionado is set, the stored value and the value fields
         ' become zero. Who paid is appended to the notes.
         If freteParticular OrElse freteParticularPagoPeloCliente Then
             If String.Equals(statusAtual, "Pago", StringComparison.OrdinalIgnoreCase) Then
@@ -97,8 +97,8 @@ Partial Public Class MainForm
                 If pagamento Is Nothing Then
                     Return
                 End If
-                pagoPorPonteSelecionado = pagamento.Item2
-                freteParticularPagoPeloCliente = freteParticularPagoPeloCliente OrElse pagoPorPonteSelecionado
+                pagoPeloClienteSelecionado = pagamento.Item2
+                freteParticularPagoPeloCliente = freteParticularPagoPeloCliente OrElse pagoPeloClienteSelecionado
                 If freteParticularPagoPeloCliente Then
                     valor = 0D
                     _fluxoValor.Value = 0D
@@ -114,14 +114,14 @@ Partial Public Class MainForm
             dataEfetiva = _fluxoEfetiva.Value.Date
         End If
         Try
-            ' Editing an existing entry wins over an open private-freight settlement.
+            ' Editing an existing entry wins over an open private-sale settlement.
             ' UpdateAcertoParticularFluxo takes no movement or category, so those computed values
             ' are not passed to it.
             If _fluxoLancamentoId > 0 Then
                 ' The same value is passed both as the amount and as the net amount. For Acerto
                 ' entries it comes from the net field, not the plain value field.
                 _db.UpdateFluxoCaixa(_fluxoLancamentoId, _fluxoData.Value.Date, movimento, categoria, _fluxoPessoa.Text, _fluxoDescricao.Text, valor, _fluxoVencimento.Value.Date, dataEfetiva, _fluxoStatus.Text, _fluxoCarga.Text, _fluxoValorBruto.Value, _fluxoDescontos.Value, valor, _fluxoObs.Text, GetFluxoFormaPagamento(), freteParticularPagoPeloCliente)
-            ElseIf acertoParticularPago Then
+            ElseIf acertoParticularAberto Then
                 _db.UpdateAcertoParticularFluxo(_particularRomaneioId, _fluxoData.Value.Date, _fluxoPessoa.Text, _fluxoDescricao.Text, _fluxoVencimento.Value.Date, dataEfetiva, _fluxoStatus.Text, _fluxoCarga.Text, _fluxoValorBruto.Value, _fluxoDescontos.Value, valor, _fluxoObs.Text, GetFluxoFormaPagamento())
             Else
                 _db.AddFluxoCaixa(_fluxoData.Value.Date, movimento, categoria, _fluxoPessoa.Text, _fluxoDescricao.Text, valor, _fluxoVencimento.Value.Date, dataEfetiva, _fluxoStatus.Text, _fluxoCarga.Text, _fluxoValorBruto.Value, _fluxoDescontos.Value, valor, _fluxoObs.Text, GetFluxoFormaPagamento(), freteParticularPagoPeloCliente)
@@ -130,8 +130,8 @@ Partial Public Class MainForm
             MessageBox.Show(ex.Message, "Fluxo de caixa", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End Try
-        ' Clearing the edit id, origin and private-freight state makes the next save an insert
-        ' again.
+        ' Clearing the edit id, origin and private-sale settlement state makes the next save an
+        ' insert again.
         _fluxoPessoa.Clear()
         _fluxoDescricao.Clear()
         _fluxoCarga.Clear()
@@ -190,11 +190,11 @@ Partial Public Class MainForm
             End Select
         End If
         Dim acerto = String.Equals(_fluxoTipo.Text, "Acerto", StringComparison.OrdinalIgnoreCase)
-        Dim partParticularAberta = _partOpenedFromAcerto AndAlso _particularRomaneioId > 0
+        Dim acertoParticularAberto = _partOpenedFromAcerto AndAlso _particularRomaneioId > 0
         If _fluxoValorBruto IsNot Nothing Then _fluxoValorBruto.Enabled = acerto
-        ' Discounts stay editable for an open private-freight settlement even when the type is not
+        ' Discounts stay editable for an open private-sale settlement even when the type is not
         ' Acerto.
-        If _fluxoDescontos IsNot Nothing Then _fluxoDescontos.Enabled = If(acerto, True, partParticularAberta)
+        If _fluxoDescontos IsNot Nothing Then _fluxoDescontos.Enabled = If(acerto, True, acertoParticularAberto)
         If _fluxoValorLiquido IsNot Nothing Then _fluxoValorLiquido.Enabled = acerto
         If _fluxoValor IsNot Nothing Then _fluxoValor.Enabled = Not acerto
         If _fluxoFormaPagamento IsNot Nothing Then
@@ -274,7 +274,7 @@ Partial Public Class MainForm
         Dim alterado = TryCast(sender, CheckBox)
         ' Pago and Recebido are mutually exclusive. A box that does not fit the entry's direction
         ' is unchecked again.
-        If TryCast(sender, CheckBox) Is _fluxoPago AndAlso _fluxoPago.Checked Then
+        If alterado Is _fluxoPago AndAlso _fluxoPago.Checked Then
             If Not IsFluxoContaPagar() Then
                 _fluxoPago.Checked = False
             Else

@@ -139,8 +139,7 @@ Partial Public Class MainForm
                                 $"Frete total: {info.TotalFrete:C2}" & Environment.NewLine &
                                 $"Itens: {info.TotalItens:C2}" & Environment.NewLine &
                                 $"Total: {info.TotalGeral:C2}"
-        ' _printRemetente is shared with report printing, which clears it. Once a report has been
-        ' printed, later previews are built with an empty sender.
+        ' _printRemetente is only ever "", so the preview takes the first active sender.
         _partPreview.Text = _db.BuildParticularReport(info, _printRemetente)
     End Sub
 
@@ -298,16 +297,16 @@ Partial Public Class MainForm
 
     Private Sub LoadEmpresaForm()
         If _empNome Is Nothing Then Return
-        Dim e As EmpresaInfo = _db.GetRemetente("")
-        _empNome.Text = e.Nome
-        _empDocumento.Text = e.Documento
-        _empTelefone.Text = e.Telefone
-        _empCep.Text = e.Cep
-        _empBairro.Text = e.Bairro
-        _empCidade.Text = e.Cidade
-        _empEndereco.Text = e.Endereco
-        _empLogoPath.Text = e.LogoPath
-        LoadEmpresaLogoPreview(e.LogoPath)
+        Dim remetente As EmpresaInfo = _db.GetRemetente("")
+        _empNome.Text = remetente.Nome
+        _empDocumento.Text = remetente.Documento
+        _empTelefone.Text = remetente.Telefone
+        _empCep.Text = remetente.Cep
+        _empBairro.Text = remetente.Bairro
+        _empCidade.Text = remetente.Cidade
+        _empEndereco.Text = remetente.Endereco
+        _empLogoPath.Text = remetente.LogoPath
+        LoadEmpresaLogoPreview(remetente.LogoPath)
     End Sub
 
     Private Sub LoadEmpresaLogoPreview(path As String)

@@ -214,10 +214,10 @@ Partial Public Class MainForm
     Private Shared Function AplicarQuemPagouFrete(observacoes As String, pagador As String, pagoPeloCliente As Boolean) As String
         ' Lines split on CRLF or LF, and CRLF is tried first. A bare CR is not a break and stays
         ' inside its line.
-        Dim fields() As String = If(observacoes, "").Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
+        Dim lines() As String = If(observacoes, "").Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
         ' Earlier "Pago por:" and "Pago pelo cliente:" lines are dropped, ignoring leading spaces
         ' and case. Calling this again replaces the payer lines instead of stacking them.
-        Dim kept As List(Of String) = fields.Where(Function(line) Not line.TrimStart().StartsWith("Pago por:", StringComparison.OrdinalIgnoreCase) AndAlso Not line.TrimStart().StartsWith("Pago pelo cliente:", StringComparison.OrdinalIgnoreCase)).ToList()
+        Dim kept As List(Of String) = lines.Where(Function(line) Not line.TrimStart().StartsWith("Pago por:", StringComparison.OrdinalIgnoreCase) AndAlso Not line.TrimStart().StartsWith("Pago pelo cliente:", StringComparison.OrdinalIgnoreCase)).ToList()
         kept.Add(String.Format("Pago por: {0}", pagador.Trim()))
         If pagoPeloCliente Then
             kept.Add("Pago pelo cliente: sim. Valor zerado sem baixa no saldo.")

@@ -405,8 +405,6 @@ Partial Public Class RomaneioRepository
                         ' stays 0.
                         If reader.Read() Then
                             totalItens = Convert.ToDecimal(reader.GetDouble(reader.GetOrdinal("TotalItens")))
-                            Convert.ToDecimal(reader.GetDouble(reader.GetOrdinal("TotalSacos")))
-                            Convert.ToDecimal(reader.GetDouble(reader.GetOrdinal("ValorFrete")))
                         End If
                     End Using
                 End Using

@@ -400,7 +400,6 @@ Partial Public Class RomaneioRepository
         End Using
     End Sub
 
-    ' Recebimentos, cadastros basicos e exclusoes comuns entre as telas.
     Private Shared Function GetTotaisParticularFluxo(connection As SqliteConnection, transaction As SqliteTransaction, romaneioId As Integer) As TotaisParticularFluxo
         Dim totais As New TotaisParticularFluxo()
         Using command = connection.CreateCommand()
@@ -443,6 +442,7 @@ Partial Public Class RomaneioRepository
         Return totais
     End Function
 
+    ' Recebimentos, cadastros basicos e exclusoes comuns entre as telas.
     Public Sub AddProdutoRecebido(
         dataRecebimento As Date,
         produtor As String,
@@ -538,7 +538,7 @@ Partial Public Class RomaneioRepository
 
     ''' <summary>
     ''' Deactivates a record by setting Ativo to 0, and the row stays in the table. The table name
-    ''' is interpolated, so the list above limits it.
+    ''' is interpolated, so the allowedTables list below limits it.
     ''' </summary>
     Public Sub DeleteCadastro(tableName As String, id As Integer)
         Dim allowedTables = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {

@@ -252,14 +252,14 @@ Partial Public Class RomaneioRepository
         ' the net goods value as both Valor and ValorLiquido. It always starts as Pendente with no
         ' effective date.
         If info.TotalItens > 0 Then
-            Dim formaPagamento As String = ""
+            Dim observacoes As String = ""
             ' A blank client name is shown as "Cliente" in both Pessoa and the description.
             Dim cliente = If(String.IsNullOrWhiteSpace(info.Cliente), "Cliente", info.Cliente)
             Dim descricao = $"ID {info.RomaneioId} - {info.Numero} - {cliente}"
             InsertFluxoCaixa(connection, transaction, info.Data, "Entrada", "Conta a receber", cliente,
                 descricao, info.TotalMercadoriasLiquido, dataVencimento, Nothing, "Pendente",
                 info.RomaneioId.ToString(), info.TotalItens, info.TotalFundoRural,
-                info.TotalMercadoriasLiquido, formaPagamento, "ParticularProdutos", info.RomaneioId,
+                info.TotalMercadoriasLiquido, observacoes, "ParticularProdutos", info.RomaneioId,
                 info.FormaPagamentoFluxo)
         End If
     End Sub
