@@ -2,7 +2,7 @@
 '     Dim repo = TestRepository.Create()
 ' gives a RomaneioRepository over its own new SQLite file in the temp folder, already
 ' Initialize()d (tables and the master user made, as Sub Main does). Pass initialize:=False to
-' get it untouched. The SQLite provider is set once, the way Program.2.vb sets it, before the
+' get it untouched. The SQLite provider is set once, the way Program.vb sets it, before the
 ' first repository is made. Every call has its own file, so tests may run in parallel.
 Friend Module TestRepository
     Private ReadOnly ProviderLock As New Object()
